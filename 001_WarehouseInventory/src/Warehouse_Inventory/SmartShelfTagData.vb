@@ -1,0 +1,19 @@
+Imports System.Xml.Serialization
+Imports System.IO
+
+Namespace Warehouse_Inventory
+Public Class SmartShelfTagData
+    Public Function Clone() As SmartShelfTagData
+        Dim changedShelf As SmartShelfTagData
+        Using ms As New MemoryStream()
+            Dim ser As New XmlSerializer(GetType(SmartShelfTagData))
+            ser.Serialize(ms, Me)
+            ' Rewinds the stream so Deserialize reads what was just written; only public
+            ' read/write members are copied.
+            ms.Seek(0, 0)
+            changedShelf = ser.Deserialize(ms)
+        End Using
+        Return changedShelf
+    End Function
+End Class
+End Namespace

@@ -1,0 +1,142 @@
+Option Strict On
+Option Explicit On
+
+Imports RenleTro.Utility
+Imports RenleTro.Threading
+Imports RenleTro.Transport
+Imports RenleTro.GalaxyTrack.GE
+Imports RenleTro.RFID.EPCglobal
+Imports RenleTro.RFID.Impinj
+
+Namespace Warehouse_Inventory
+
+
+  '...................................................................
+  Public Class TagManager
+    Inherits ThreadManager
+    '...................................................................
+
+    Public Delegate Sub LocationChangeDelegate(ByVal ContainerId As String, ByVal LocationName As String)
+    Public Event LocationChange As LocationChangeDelegate
+
+    Private Const DEFAULT_LONG_SEARCH_RATE As Integer = 5000
+
+    Public mDataQueue As New BlockingQueue(Of TagActivity)(1)
+
+    Private mTagLog As TagLogManager
+    Private mAntennaConfig As SortedList(Of String, AntennaConfig)
+
+    Private mTagProfiles As SortedList(Of String, TagProfile)
+    Private mWarehouseDB As RFIDWarehouseDB
+
+    Public Overrides ReadOnly Property Name() As String
+      Get
+        Return "TagManager"
+      End Get
+    End Property
+
+
+    ''' <summary>
+    ''' Drains every queued read, then waits on the stop event. A stop therefore takes effect only
+    ''' after the queue is empty, and an exception is dropped so the loop keeps running.
+    ''' </summary>
+    Protected Overrides Sub ThreadMain()
+      Dim [Handles](1) As System.Threading.WaitHandle
+      [Handles](0) = StopEvent
+      [Handles](1) = mDataQueue.ItemReadyHandle
+
+      Dim ExitLoop As Boolean = False
+      Dim Timeout As Integer = NO_TIMEOUT
+
+      InitializeThread()
+
+      Do
+        Try
+          While Not mDataQueue.IsEmpty
+            ProcessTagActivity(mDataQueue.PopTimeout(ITEM_POP_TIMEOUT))
+          End While
+
+          ' Reads queued during this wait are handled on the next pass.
+          If StopEvent.WaitOne(ITEM_POP_TIMEOUT, False) Then
+            ' The stop event is set
+            ExitLoop = True
+          End If
+
+        Catch ex As Exception
+        End Try
+      Loop Until ExitLoop
+
+      CleanupThread()
+
+    End Sub
+
+
+    Private Sub CleanupThread()
+      mTagLog.CloseOpenObservations(0)
+
+    End Sub
+
+
+    Private Sub InitializeThread()
+      ' Configured antennas come first and database readers are added after them by Name.
+      ' SortedList.Add throws on a duplicate name, and that exception is raised outside the
+      ' guarded loop.
+      mAntennaConfig = GetAntennaConfigurations()
+      mTagLog = New TagLogManager
+      mTagProfiles = GetTagProfiles()
+
+      mWarehouseDB = New RFIDWarehouseDB(Settings.GetDefaultConnectionString())
+
+      Dim Rc = (From Reader As Warehouse_Inventory.AntennaConfig In mWarehouseDB.ReaderConfiguration)
+
+      For Each Reader As AntennaConfig In Rc
+        mAntennaConfig.Add(Reader.Name, Reader)
+      Next
+
+      mTagLog.Initialize()
+
+    End Sub
+
+
+    Protected Sub ProcessTagActivity(ByVal TA As TagActivity)
+      ProcessArrivalTagActivity(TA)
+
+    End Sub
+
+    Private Sub ProcessArrivalTagActivity(TA As TagActivity)
+      Dim LocationName As String = Elements.UnknownLocation
+      ' A reader number with no configured entry is still logged, under the unknown location.
+      If mAntennaConfig.ContainsKey(TA.ReaderNumber) Then
+        LocationName = mAntennaConfig(TA.ReaderNumber).LocationName
+      End If
+
+      ' The timestamp is the time the read is processed here, not the time the reader saw the tag.
+      Dim [TO] As TagObservation = TagObservation.Create(DateTime.Now, TA.EPCTag, TA.ReaderNumber, TA.Antenna, TA.RSSI, LocationName, TagObservation.ObservationType.Arrival)
+
+      Dim DBProcess As Boolean = mTagLog.ProcessTagObservation([TO])
+      ' A profile is created the first time a tag ID is seen, so the first observation also
+      ' reaches it.
+      If Not mTagProfiles.ContainsKey([TO].EpcTagId) Then
+        mTagProfiles.Add([TO].EpcTagId, CreateTagProfile([TO].EpcTag))
+      End If
+
+      mTagProfiles([TO].EpcTagId).ProcessObservation([TO])
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Only GE240 tags have an ID here; other tag types give Nothing.
+    ''' </summary>
+    Private Function GetTagID(ByVal TA As TagActivity) As String
+      Dim Grai As GE240
+      Grai = TryCast(TA.EPCTag, GE240)
+      If Grai IsNot Nothing Then
+        Return Grai.GetID().ToString()
+      End If
+      Return Nothing
+    End Function
+
+  End Class
+
+End Namespace

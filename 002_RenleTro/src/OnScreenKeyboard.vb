@@ -1,0 +1,44 @@
+Public Class OnScreenKeyboard
+
+  Private Sub Form_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    AddHandler VirtualKeyboard.Pressed, AddressOf VirtualKeyboard_KeyPress
+  End Sub
+
+  Private Sub VirtualKeyboard_KeyPress(ByVal sender As System.Object, ByVal e As KeyboardEventArgs)
+    ' SendKeys treats +, ^, %, ~ and braces as codes.
+    SendKeys.Send(e.Character)
+  End Sub
+
+#Region "***CONTROL APPS***"
+
+  Protected Overrides ReadOnly Property CreateParams As System.Windows.Forms.CreateParams
+    Get
+      Dim oCP As CreateParams = MyBase.CreateParams
+      ' Uses +=, so the base style must not already contain WS_DISABLED.
+      oCP.Style += WS_DISABLED
+      Return oCP
+    End Get
+  End Property
+
+  Private Const WS_DISABLED As Integer = &H8000000
+  Private Const WM_MOUSEACTIVATE As Integer = &H21
+  Private Const MA_NOACTIVATE As Integer = &H3
+
+  Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
+
+    ' Refusing activation on click keeps focus in the target application, where the keys go.
+    If m.Msg = WM_MOUSEACTIVATE Then
+      m.Result = New IntPtr(MA_NOACTIVATE)
+    Else
+      MyBase.WndProc(m)
+    End If
+
+  End Sub
+
+#End Region
+
+  Private Sub lblClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblClose.Click
+    Me.Close()
+  End Sub
+
+End Class

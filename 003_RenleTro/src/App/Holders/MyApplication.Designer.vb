@@ -1,0 +1,11 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace App.Holders
+    
+    Partial Friend NotInheritable Class MyApplication
+        Inherits Global.Microsoft.VisualBasic.ApplicationServices.ApplicationBase
+        
+    End Class
+End Namespace
