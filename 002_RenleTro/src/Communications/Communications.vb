@@ -508,6 +508,17 @@ Namespace Communications
         ''' </summary>
         ''' <param name="sender">The serial port raising the event.</param>
         ''' <param name="e">The event data.</param>
+        Private Sub CloseSerialPort(ByVal Port As SerialPort)
+            If Port Is Nothing Then Return
+            RemoveHandler Port.DataReceived, AddressOf DataReceivedHandler
+            Port.Close()
+        End Sub
+
+        Private Sub FlushSerialBuffers(ByVal Port As SerialPort)
+            Port.DiscardInBuffer()
+            Port.DiscardOutBuffer()
+        End Sub
+
         Private Sub DataReceivedHandler(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs)
             Try
                 Dim bytesToRead As Integer = mComPort.BytesToRead

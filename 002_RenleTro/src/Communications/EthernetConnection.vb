@@ -14,7 +14,7 @@ Public Class EthernetConnection
     End Class
 
     Private _ipAddress As String = Nothing
-    Private _port As Integer = "404"
+    Private _port As Integer = 404
 
 
     Private conn As Socket
@@ -66,7 +66,7 @@ Public Class EthernetConnection
 #End Region
     Public Overrides Function Connect() As Boolean
         If String.IsNullOrEmpty(_ipAddress) Then Throw New Exceptions.InvalidConnectionProperty("IPAddress")
-        If _port = "0" Then Throw New Exceptions.InvalidConnectionProperty("Port")
+        If _port = 0 Then Throw New Exceptions.InvalidConnectionProperty("Port")
 
         Try
             conn = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
@@ -104,7 +104,7 @@ Public Class EthernetConnection
             conn.Shutdown(SocketShutdown.Both)
             conn.Close()
         Catch ex As Exception
-            Logger.Log(Logger.LogLevel.Verbose, "Socket close failed, probably already closed: {0}", ex.Message)
+            Logger.Log(Logger.LogLevel.Debug, "Socket close failed, probably already closed: {0}", ex.Message)
         End Try
     End Sub
 

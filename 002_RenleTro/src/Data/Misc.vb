@@ -114,16 +114,16 @@ Namespace Data
                     DstTrans.Commit()
                     Return True
                 Catch ex As Exception
-                    Logger.Log(Logger.LogLevel.WARN, "Data.CopyTable failed: {0}", ex)
+                    Logger.Log(Logger.LogLevel.Warning, "Data.CopyTable failed: {0}", ex)
                     Try
                         DstTrans.Rollback()
                     Catch ex2 As Exception
-                        Logger.Log(Logger.LogLevel.WARN, "Data.CopyTable failed: {0}", ex2)
+                        Logger.Log(Logger.LogLevel.Warning, "Data.CopyTable failed: {0}", ex2)
                     End Try
                 End Try
 
             Catch ex As Exception
-                Logger.Log(Logger.LogLevel.WARN, "Data.CopyTable failed: {0}", ex)
+                Logger.Log(Logger.LogLevel.Warning, "Data.CopyTable failed: {0}", ex)
             Finally
                 ' Both connections are always closed here, even ones the caller passed in already
                 ' open, and on success as well as on failure.

@@ -384,14 +384,14 @@ Namespace Data
             Dim OdbcEx As OdbcException = TryCast(Ex, OdbcException)
             If OdbcEx IsNot Nothing Then
                 ' log the exception and its error count
-                Log(LogLevel.ERROR_MESSAGE, "System.Data.Odbc.OdbcException was thrown by {0}: {1}", System.Threading.Thread.CurrentThread.ManagedThreadId(), OdbcEx.Errors.Count)
+                Log(LogLevel.Error, "System.Data.Odbc.OdbcException was thrown by {0}: {1}", System.Threading.Thread.CurrentThread.ManagedThreadId(), OdbcEx.Errors.Count)
 
                 ' an OdbcException may contain more than one OdbcError, however if one is not present, it can be handled gracefully
                 Dim ErrorIndex As Integer = 0
                 ' Errors are numbered from 0 in the order the exception holds them, so a log entry
                 ' can be matched to Errors(index).
                 For Each OdbcErr As OdbcError In OdbcEx.Errors
-                    Log(LogLevel.ERROR_MESSAGE, "ODBC Error {0} {1} {2} {3} {4}", _
+                    Log(LogLevel.Error, "ODBC Error {0} {1} {2} {3} {4}", _
                         System.Threading.Thread.CurrentThread.ManagedThreadId(), _
                             ErrorIndex, OdbcErr.NativeError, OdbcErr.SQLState, OdbcErr.Message)
                     ErrorIndex += 1
@@ -401,12 +401,12 @@ Namespace Data
                 ' line is written.
                 If Not CmdText Is Nothing Then
                     ' log the command we were trying to execute
-                    Log(LogLevel.ERROR_MESSAGE, "The command was: {0}", CmdText)
+                    Log(LogLevel.Error, "The command was: {0}", CmdText)
                 End If
 
             Else
                 ' log this just in case it doesn't get trapped on the upper level
-                Log(LogLevel.ERROR_MESSAGE, "Unknown Exception by {1}: {0}", System.Threading.Thread.CurrentThread.ManagedThreadId(), Ex.ToString())
+                Log(LogLevel.Error, "Unknown Exception by {1}: {0}", System.Threading.Thread.CurrentThread.ManagedThreadId(), Ex.ToString())
 
             End If
         End Sub

@@ -8,6 +8,10 @@ Namespace Data
 ''' </summary>
 Public MustInherit Class OleConnectionManager
     Public Const FULL_DATETIME_FORMAT As String = "yyyy-MM-ddTHH:mm:ss.fff"
+    Public Const QUOTE_STR As String = "'"
+    ''' <summary>The value written when no value is given and NULL is not allowed: an empty text.</summary>
+    Public Const NULL_VALUE As String = "''"
+    Public Const NULL_STRING_VALUE As String = "NULL"
     ''' <summary>
     ''' Serializes ExecuteNonQuery and ExecuteSingleItemQuery on the shared connection.
     ''' OpenDatabase, CloseDatabase and ExecuteQuery do not take it.
@@ -240,7 +244,7 @@ Public MustInherit Class OleConnectionManager
                 StrVal = StrVal.Substring(0, MaxLength)
             End If
             StrVal = StrVal.Replace(QUOTE_STR, QUOTE_STR & QUOTE_STR)
-            retVal = [String].Format(QUOTE_STR, StrVal, QUOTE_STR)
+            retVal = QUOTE_STR & StrVal & QUOTE_STR
         Else
             If AllowNulls Then
                 retVal = NULL_STRING_VALUE
@@ -264,7 +268,7 @@ Public MustInherit Class OleConnectionManager
         ' Comparing a Char with Nothing matches Chr(0), so the NUL character is treated as a null
         ' value.
         If Not CharVal = Nothing Then
-            retVal = String.Format(QUOTE_STR, CStr(CharVal).Replace(QUOTE_STR, QUOTE_STR & QUOTE_STR), QUOTE_STR)
+            retVal = QUOTE_STR & CStr(CharVal).Replace(QUOTE_STR, QUOTE_STR & QUOTE_STR) & QUOTE_STR
         Else
             If AllowNulls Then
                 retVal = NULL_STRING_VALUE
@@ -339,7 +343,7 @@ Public MustInherit Class OleConnectionManager
     ''' <param name="DateFmt">The date format to use.</param>
     ''' <returns>The converted value.</returns>
     Public Shared Function AsValueString(ByVal DateTimeVal As DateTime, Optional ByVal DateFmt As String = FULL_DATETIME_FORMAT) As String
-        Return [String].Format(QUOTE_STR, DateTimeVal.ToString(DateFmt), QUOTE_STR)
+        Return QUOTE_STR & DateTimeVal.ToString(DateFmt) & QUOTE_STR
     End Function
 
     ''' <summary>

@@ -15,6 +15,8 @@ Namespace Data
 #Region "Constants"
 		Public Const FULL_DATETIME_FORMAT As String = "yyyy-MM-ddTHH:mm:ss.fff"
 		Public Const FULL_TIMESPAN_FORMAT As String = "HH\:mm\:ss\.fffffff"
+		Public Const STRING_QUOTE As Char = "'"c
+		Public Const NULL_VALUE As String = "NULL"
 #End Region
 #Region "Properties"
 		Public ReadOnly Property IsOpen As Boolean
@@ -31,7 +33,7 @@ Namespace Data
 				mSqlConnection = Nothing
 			End If
 
-			ConnectionString = SqlUtilities.SetConnectionTimeout(ConnectionString, ConnnectionTimeout)
+			ConnectionString = SetSqlConnectTimeout(ConnectionString, ConnnectionTimeout)
 
 			Try
 				mSqlConnection = New SqlConnection(ConnectionString)
@@ -89,7 +91,7 @@ Namespace Data
 						' first two deadlocks sleep 1000 to 2999 ms and retry, and the third is
 						' logged. Errors are logged, not thrown, and the caller gets 0.
 						If SqlEx.Number = 1205 And Retries < 3 Then
-							Threading.Thread.Sleep(New Random().Next(1000, 3000))
+							System.Threading.Thread.Sleep(New Random().Next(1000, 3000))
 							TryAgain = True
 						Else
 							LogException(SqlEx, CmdText)
@@ -128,7 +130,7 @@ Namespace Data
 
 						' Same deadlock retry as the text-only overload: at most three attempts.
 						If SqlEx.Number = 1205 And Retries < 3 Then
-							Threading.Thread.Sleep(New Random().Next(1000, 3000))
+							System.Threading.Thread.Sleep(New Random().Next(1000, 3000))
 							TryAgain = True
 						Else
 							LogException(SqlEx, CmdText)
@@ -443,6 +445,12 @@ Namespace Data
 		End Function
 #End Region
 #Region "Handle SQL Exceptions"
+		Private Shared Function CreateSqlParam(ByVal ParamName As String, ByVal DbType As SqlDbType) As SqlParameter
+			Return New SqlParameter(ParamName, DbType)
+		End Function
+		Protected Sub LogMessage(ByVal Level As Logger.LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object)
+			Logger.AppLogger.LogMsg(Level, Fmt, Params)
+		End Sub
 		''' <summary>
 		''' Every entry is logged as Critical. For SQL exceptions each SqlError is listed with a
 		''' 1-based index, followed by the command text when given. Other exceptions log the current

@@ -12,8 +12,8 @@ Public NotInheritable Class AppLogger
 
     Shared Sub New()
         ' The list starts with two debug loggers, one per level; Clear removes these too.
-        _Loggers.Add(New DebugLogger(LogLevel.LEVEL_NONE))
-        _Loggers.Add(New DebugLogger(LogLevel.LEVEL_ERROR))
+        _Loggers.Add(New DebugLogger(LogLevel.None))
+        _Loggers.Add(New DebugLogger(LogLevel.Error))
     End Sub
 
 #Region " Create / Reset Loggers "

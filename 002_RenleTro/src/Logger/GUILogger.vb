@@ -191,7 +191,7 @@ Namespace Logger
 
                     Dim DisplayColor As Color
 
-                    ' Debug and ImportantInfo share the same gray. Levels without a case are drawn
+                    ' Debug and Configuration share the same gray. Levels without a case are drawn
                     ' in black.
                     Select Case Level
 
@@ -199,11 +199,11 @@ Namespace Logger
 
                             DisplayColor = Color.Gray
 
-                        Case LogLevel.ImportantInfo
+                        Case LogLevel.Configuration
 
                             DisplayColor = Color.Gray
 
-                        Case LogLevel.Info
+                        Case LogLevel.Information
 
                             DisplayColor = Color.Black
 

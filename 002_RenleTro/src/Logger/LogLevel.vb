@@ -15,5 +15,9 @@ Public Enum LogLevel
     Warning
     Information
     Configuration
+    ''' <summary>
+    ''' Diagnostic detail, the most verbose level.
+    ''' </summary>
+    Debug
 End Enum
 End Namespace

@@ -4,7 +4,7 @@ Namespace Logger
         ''' <summary>
         ''' A message passes LogMsg only when its level value is at most this value.
         ''' </summary>
-        Protected mCurrentLogLevel As LogLevel = LogLevel.InfoMsg
+        Protected mCurrentLogLevel As LogLevel = LogLevel.Information
         Protected mAltLogger As Logger = Nothing
         ''' <summary>
         ''' Seven fractional digits give the full tick resolution of Date (100 ns).
@@ -13,14 +13,14 @@ Namespace Logger
 
         'Basic Constructor: Starting LogLevel set == InfoMsg
         Public Sub New()
-            mCurrentLogLevel = LogLevel.InfoMsg
+            mCurrentLogLevel = LogLevel.Information
             mAltLogger = Nothing
         End Sub
 
         'Sometimes, developers may want to carry a "backup" logger around to make sure that messages get logged soon
         'enough for the developer to see produced errors.
         Public Sub New(ByVal AltLogger As Logger)
-            mCurrentLogLevel = LogLevel.InfoMsg
+            mCurrentLogLevel = LogLevel.Information
             mAltLogger = AltLogger
         End Sub
 

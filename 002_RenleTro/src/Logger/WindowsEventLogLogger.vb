@@ -93,15 +93,15 @@ Namespace Logger
 
         Protected Function LogLevelToEventLogEntryType(ByVal Level As LogLevel) As EventLogEntryType
             Select Case Level
-                Case LogLevel.FatalMsg
+                Case LogLevel.Critical
                     Return EventLogEntryType.Error
-                Case LogLevel.ErrorMsg
+                Case LogLevel.Error
                     Return EventLogEntryType.Error
-                Case LogLevel.WarnMsg
+                Case LogLevel.Warning
                     Return EventLogEntryType.Warning
-                Case LogLevel.InfoMsg
+                Case LogLevel.Information
                     Return EventLogEntryType.Information
-                Case LogLevel.DebugMsg
+                Case LogLevel.Debug
                     Return EventLogEntryType.Information
                 ' Unknown level values are written as Information rather than failing.
                 Case Else

@@ -337,7 +337,7 @@ Public MustInherit Class ThreadManager
         If mThread.Join(millisecondsTimeout) Then
             ProcessFinished = True
         Else
-            LogMsgUncond(RenleTro.Logger.LogLevel.WarnMsg, "(ThreadManager::WaitForShutdown) Thread {0} Already Shut Down", _
+            AppLogger.LogMsgUncond(RenleTro.Logger.LogLevel.Warning, "(ThreadManager::WaitForShutdown) Thread {0} Already Shut Down", _
                 mThread.Name)
         End If
 
@@ -350,7 +350,7 @@ Public MustInherit Class ThreadManager
         Try
             ThreadMain()
         Catch ex As Exception
-            LogMsgUncond(RenleTro.Logger.LogLevel.ErrorMsg, "(ThreadManager::ThreadProc) Thread {0} ended with an exception: {1}", _
+            AppLogger.LogMsgUncond(RenleTro.Logger.LogLevel.Error, "(ThreadManager::ThreadProc) Thread {0} ended with an exception: {1}", _
                 mThread.Name, ex)
         Finally
             ' Clearing the event is what lets Start() run again; this can happen a moment before

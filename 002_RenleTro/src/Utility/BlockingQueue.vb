@@ -363,11 +363,11 @@ Public Class BlockingQueue(Of T)
     ''' passed ByRef so the retry loops share one budget. For example, 500 ms with a wait that
     ''' returns after 120 ms leaves 380 ms. Timeout.Infinite is never reduced.
     ''' </summary>
-    Protected Function WaitOnManualResetEvent(ByVal mre As Threading.ManualResetEvent, ByRef millisecondsTimeout As Integer) As Boolean
+    Protected Function WaitOnManualResetEvent(ByVal mre As System.Threading.ManualResetEvent, ByRef millisecondsTimeout As Integer) As Boolean
         Dim stop1 As DateTime
 
         ' Check for special value (and don't wait, inf wait)
-        If ((millisecondsTimeout <> Threading.Timeout.Infinite) AndAlso _
+        If ((millisecondsTimeout <> System.Threading.Timeout.Infinite) AndAlso _
             (millisecondsTimeout <= 0)) Then
             ' A zero or negative timeout other than Timeout.Infinite fails at once without
             ' waiting, so a zero-timeout call on a full or empty queue returns at once.
@@ -384,7 +384,7 @@ Public Class BlockingQueue(Of T)
         End If
 
         ' Adjust timeout
-        If (millisecondsTimeout <> Threading.Timeout.Infinite) Then
+        If (millisecondsTimeout <> System.Threading.Timeout.Infinite) Then
 
             ' Reduce the number of ms left on our timer
             millisecondsTimeout -= CInt(CLng((DateTime.Now - stop1).TotalMilliseconds))

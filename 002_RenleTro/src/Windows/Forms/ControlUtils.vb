@@ -275,5 +275,9 @@ Public Module ControlUtils
 		Return Nothing
 	End Function
 
+	Private Function CloneControlName(srcName As String, nameSuffix As String) As String
+		Return srcName & nameSuffix
+	End Function
+
 End Module
 End Namespace
