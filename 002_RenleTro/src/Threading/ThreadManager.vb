@@ -31,6 +31,12 @@ Public MustInherit Class ThreadManager
     ''' </summary>
     Private mShutdownEvent As System.Threading.ManualResetEvent
 
+    ''' <summary>Index of ShutdownEvent in a derived thread's wait-handle array, which it heads.</summary>
+    Protected Const WHI_BaseThreadEvent As Integer = 0
+    Protected Const NO_TIMEOUT As Integer = System.Threading.Timeout.Infinite
+    ''' <summary>How long, in ms, a thread waits for a queued item before it checks for shutdown again.</summary>
+    Protected Const ITEM_POP_TIMEOUT As Integer = 100
+
 #Region " Abstract Methods Implemented by Derived Threadmanager Classes "
 
 #Region " Public MustOverride MyDerivedThreadmanager.Name() As String "

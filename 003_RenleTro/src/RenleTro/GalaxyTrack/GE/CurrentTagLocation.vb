@@ -88,11 +88,11 @@ Public Class CurrentTagLocation
     <Column(DbType:="varchar(65) NOT NULL", Name:="TagId"), Xml.Serialization.XmlElement("TagId")> _
     Protected Property XmlTagId() As String
         Get
-            Return mTagId.ToString
+            Return mTagId.ToUri
         End Get
         Set(ByVal value As String)
             mTagId = Nothing
-            EPCEncoding.TryParseFromUri(value, mTagId)
+            EPCEncoding.TryParseFromUri(value, Me.TagId)
         End Set
     End Property
 

@@ -46,6 +46,17 @@ Namespace RenleTro.GalaxyTrack.GE
         Public Const MaxDescriptionRefLength As Integer = 28
         Public Const MinItemAlphaCodeValue As Byte = 0
         Public Const MaxItemAlphaCodeValue As Byte = 1
+        ''' <summary>
+        ''' The AFI family: FilterValueToAFI sets the top two bits, 192 (&amp;HC0), and the filter
+        ''' value fills the low three.
+        ''' </summary>
+        Public Const NonEPCTagType As Byte = &HC0
+        Public Const SupportsNonEPCPartialDecoding As Boolean = True
+        Public Const UriTagTypePrefix As String = UriRegexPatternPrefix
+        ''' <summary>
+        ''' The filter value lives in the AFI, so the PC toggle bit is always set.
+        ''' </summary>
+        Public Const UseNSI As Boolean = True
 
         Public Sub New(ByVal GETag As GE240)
             ' Rebuilds the tag from its protocol control word and EPC words, so the copy goes
@@ -64,27 +75,26 @@ Namespace RenleTro.GalaxyTrack.GE
         Protected Friend Sub New(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16)
             Dim AFI As Byte = Gen2PCToAFI(Gen2PC)
 
-            If AFI <> 392 Then
-                Dim message As String = String.Format("GE-240 requires AFI value 392, Gen2PC value {0}, AFI {1}", Gen2PC, AFI)
+            If (AFI And &HF8) <> NonEPCTagType Then
+                Dim message As String = String.Format("GE-240 requires an AFI from &HC0 to &HC7, Gen2PC value {0}, AFI {1}", Gen2PC, AFI)
                 Throw New ArgumentException(message, "Gen2PC")
             End If
 
-            _GenerateEncodings(392, Gen2PC, EPCData)
+            InitMelleLioTag(NumBits, Gen2PC, EPCData)
         End Sub
 
         Public Property FilterValue() As FilterValues
             Get
                 Dim tmp As FilterValues
-                tmp = AFIToFilterValue(OuterValue)
+                tmp = AFIToFilterValue(AFI)
                 ValidateFilterValue(tmp)
                 Return tmp
             End Get
             Set(ByVal value As FilterValues)
                 ValidateFilterValue(value)
 
-                ' Replaces the whole protocol control word, which always carries the DSFID flag
-                ' and the default DSFID, and not just the filter bits.
-                Me.mProtocolControl = FilterValueToGen2PC(value)
+                ' Replaces only the AFI bits; the EPC length, UMI, XI and toggle bits stay.
+                Me.mProtocolControl = (Me.mProtocolControl And &HFF00US) Or FilterValueToAFI(value)
             End Set
         End Property
 
@@ -93,7 +103,7 @@ Namespace RenleTro.GalaxyTrack.GE
                 Return CType(GetHexAsUInt16("76", 0, 4, 8, 12), TagTypes)
             End Get
             Protected Set(ByVal value As TagTypes)
-                SetHexFromUInt16("76", 16, 20, 24, 28, CUShort(value))
+                SetHexFromUInt16("76", 0, 4, 8, 12, CUShort(value))
             End Set
         End Property
 
@@ -104,7 +114,7 @@ Namespace RenleTro.GalaxyTrack.GE
         ''' </summary>
         Public ReadOnly Property TagTypeIdentifier() As String
             Get
-                Return GetHexAsNumericString("93", 32, 36, AddressOf DecodeTagTypeIdentifier)
+                Return GetHexAsNumericString("93", 0, 16, AddressOf DecodeTagTypeIdentifier)
             End Get
         End Property
 
@@ -113,16 +123,30 @@ Namespace RenleTro.GalaxyTrack.GE
         ''' </summary>
         Public Property Description() As String
             Get
-                Return GetHexAsMultiCharString("Description", 40, 44, 48, AddressOf DecodeDescription)
+                Return GetHexAsMultiCharString("Description", 16, 28, 8, AddressOf DecodeDescription)
             End Get
             Set(ByVal value As String)
-                SetHexFromMultiCharString("Description", 52, 56, 60, AddressOf EncodeDescription, value)
+                SetHexFromMultiCharString("Description", 16, 28, 8, AddressOf EncodeDescription, value)
             End Set
         End Property
 
         Public Overrides Function GetEncodingString() As String
             Return String.Format("Filter Value: Binary {0}, Hex {1}", _
                 GetBinaryString(), GetHexString())
+        End Function
+
+        ''' <summary>
+        ''' The long URI form, with the tag type and description padding trimmed.
+        ''' </summary>
+        Public Overrides Function ToUri() As String
+            Return UriRegexPatternPrefix & CByte(FilterValue) & "." & TagTypeIdentifier.TrimEnd(" "c) & "." & Description.TrimEnd(" "c)
+        End Function
+
+        ''' <summary>
+        ''' The container id: the description without its padding.
+        ''' </summary>
+        Public Function GetID() As String
+            Return Description.TrimEnd(" "c)
         End Function
 
         Public Function GetDisplayString() As String
@@ -167,14 +191,14 @@ Namespace RenleTro.GalaxyTrack.GE
                 Return Nothing
             End If
 
-            ' Only a six-word buffer is accepted; any other length yields Nothing instead of an
-            ' exception.
-            If Data.Length <> 6 Then
+            ' Only the 17-word EPC bank (StoredCRC, PC, 15 EPC words) is accepted; any other length
+            ' yields Nothing instead of an exception.
+            If Data.Length <> 17 Then
                 Return Nothing
             End If
 
-            Dim Gen2PC As UInt16 = Data(0)
-            Dim EPCData() As UInt16 = ArrayEx.GetSubset(Data, 2, 4)
+            Dim Gen2PC As UInt16 = Data(1)
+            Dim EPCData() As UInt16 = ArrayEx.GetSubset(Data, 2, 15)
 
             Return TryConvertTagDataToGE240(Gen2PC, EPCData)
         End Function
@@ -184,7 +208,7 @@ Namespace RenleTro.GalaxyTrack.GE
                 Return Nothing
             End If
 
-            If EPCData.Length <> 4 Then
+            If EPCData.Length <> 15 Then
                 Return Nothing
             End If
 
@@ -261,12 +285,12 @@ Namespace RenleTro.GalaxyTrack.GE
             End If
 
             ' After splitting "urn:mellelio:tag:GE-240:body" on colons, index 4 is the body.
-            Dim TagParts() As String = Uri.Split(":"c)
-            Dim Parts() As String = TagParts(4).Split("."c)
-            Dim Filter As FilterValues = CType(Parts(1), FilterValues)
+            Dim TagParts() As String = Uri.Split(New Char() {":"c}, 5)
+            Dim Parts() As String = TagParts(4).Split(New Char() {"."c}, 3)
+            Dim Filter As FilterValues = CType(Parts(0), FilterValues)
             ' Pads the field to two characters and reads their ASCII codes as one hex number; for
             ' example "1" becomes "1 ", bytes 31 20, giving &H3120.
-            Dim TagTypeValue As UInt16 = Convert.ToUInt16(ArrayEx.AsString(System.Text.Encoding.ASCII.GetBytes(Parts(0).PadRight(2, " "c)), "X2", ""), 16)
+            Dim TagTypeValue As UInt16 = Convert.ToUInt16(ArrayEx.AsString(System.Text.Encoding.ASCII.GetBytes(Parts(1).PadRight(2, " "c)), "X2", ""), 16)
             Dim TagType As TagTypes = CType(TagTypeValue, TagTypes)
             Dim Description As String = Parts(2)
 
@@ -417,13 +441,13 @@ Namespace RenleTro.GalaxyTrack.GE
         End Function
 
         Private Shared Function DecodeTagTypeIdentifier(ByVal Data As UInt64) As String
-            Dim bw As ByteWriter = New ByteWriter()
+            Dim bw As ByteWriter = New ByteWriter(False)
 
             ' Only the low 16 bits are kept; they are written as two bytes and decoded as two
             ' ASCII characters.
-            bw.WriteUInt16(CUShort(Data And UInt16.MaxValue))
+            bw.Write(CUShort(Data And UInt16.MaxValue))
 
-            Dim decoded As String = System.Text.Encoding.ASCII.GetString(bw.GetInternalBuffer(), 0, bw.GetInternalBuffer().Length)
+            Dim decoded As String = System.Text.Encoding.ASCII.GetString(bw.Data)
 
             Return decoded
         End Function

@@ -71,7 +71,7 @@ Public Overrides Function Create(ByVal NumBits As Int32, ByVal Gen2PC As UInt16,
 
 End Function
 Public Overrides Function ParseTagEncodingUri(ByVal Uri As String) As NonEPCTag
-    Return New GE240(Uri)
+    Return GE240.ParseTagEncodingURI(Uri)
 End Function
 
 #End Region ' Methods that Override Base Class NonEPCTagSubFactory Methods

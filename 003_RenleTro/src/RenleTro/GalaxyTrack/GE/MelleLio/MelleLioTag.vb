@@ -123,7 +123,7 @@ End Function
 
 Public ReadOnly Property Header() As Byte
   Get
-    If (mEPCData.Length < EPCDataIndexHeader) Then
+    If (mEPCData.Length <= EPCDataIndexHeader) Then
        Throw New InvalidDataException(E90)
     End If
     Return CByte(mEPCData(EPCDataIndexHeader) >> EPCDataIndexHeaderShift)
@@ -132,7 +132,7 @@ End Property
 
 Public ReadOnly Property SubHeader() As Byte
   Get
-    If (mEPCData.Length < EPCDataIndexSubHeader) Then
+    If (mEPCData.Length <= EPCDataIndexSubHeader) Then
        Throw New InvalidDataException(E90)
     End If
     Return CByte(mEPCData(EPCDataIndexSubHeader) And ReservedByteMask)
