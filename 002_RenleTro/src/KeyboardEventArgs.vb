@@ -13,4 +13,13 @@ Public Class KeyboardEventArgs
             Return _keyboardKeyPressed
         End Get
     End Property
+
+    ''' <summary>
+    ''' The same key text, in the SendKeys form that OnScreenKeyboard passes on.
+    ''' </summary>
+    Public ReadOnly Property Character As String
+        Get
+            Return _keyboardKeyPressed
+        End Get
+    End Property
 End Class

@@ -1,5 +1,14 @@
 Public Class OnScreenKeyboard
 
+  ''' <summary>
+  ''' True while the keyboard is shown; it never takes activation (WndProc), so ActiveForm cannot tell.
+  ''' </summary>
+  Public ReadOnly Property IsActive As Boolean
+    Get
+      Return Visible
+    End Get
+  End Property
+
   Private Sub Form_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
     AddHandler VirtualKeyboard.Pressed, AddressOf VirtualKeyboard_KeyPress
   End Sub

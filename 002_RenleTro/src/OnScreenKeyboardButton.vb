@@ -53,7 +53,7 @@ Public Class OnScreenKeyboardButton
 
     Private Sub btnOnScreenKeyboard_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOnScreenKeyboard.Click
         Try
-            If OSK Is Nothing Then
+            If OSK Is Nothing OrElse OSK.IsDisposed Then
                 ' Note: A new instance is required here because when the keyboards is closed (X button pressed) the instance is disposed.
                 OSK = New OnScreenKeyboard
             End If
@@ -69,7 +69,7 @@ Public Class OnScreenKeyboardButton
             End If
         Catch ex As Exception
             ' Errors are logged and not rethrown, so a click never raises to the host.
-            Logger.Log(Logger.LogLevel.Error_Critical, "{0}", ex.Message)
+            Logger.Log(Logger.LogLevel.Critical, "{0}", ex.Message)
         End Try
 
     End Sub

@@ -30,9 +30,9 @@ Namespace Global.Dialogs
         Private _caption As String
         Private _text As String
         Private _buttons As System.Windows.Forms.MessageBoxButtons
-        Private _icon As Windows.Forms.MessageBoxIcon
+        Private _icon As System.Windows.Forms.MessageBoxIcon
         Private _defaultButton As System.Windows.Forms.MessageBoxDefaultButton
-        Private _options As Windows.Forms.MessageBoxOptions
+        Private _options As System.Windows.Forms.MessageBoxOptions
 
 #End Region
 
@@ -312,7 +312,7 @@ Namespace Global.Dialogs
         ''' </summary>
         Private Shared Function GetMessageBoxAlignment(ByVal options As System.Windows.Forms.MessageBoxOptions) As System.Drawing.ContentAlignment
             '
-            Return If(((options And Windows.Forms.MessageBoxOptions.RightAlign) <> Windows.Forms.MessageBoxOptions.RightAlign), _
+            Return If(((options And System.Windows.Forms.MessageBoxOptions.RightAlign) <> System.Windows.Forms.MessageBoxOptions.RightAlign), _
                       System.Drawing.ContentAlignment.MiddleLeft, _
                       System.Drawing.ContentAlignment.MiddleRight)
             '
@@ -324,7 +324,7 @@ Namespace Global.Dialogs
         ''' </summary>
         Private Shared Function GetRightToLeft(ByVal options As System.Windows.Forms.MessageBoxOptions) As System.Windows.Forms.RightToLeft
             '
-            Return If(((options And System.Windows.Forms.MessageBoxOptions.RtlReading) <> Windows.Forms.MessageBoxOptions.RtlReading), _
+            Return If(((options And System.Windows.Forms.MessageBoxOptions.RtlReading) <> System.Windows.Forms.MessageBoxOptions.RtlReading), _
                       System.Windows.Forms.RightToLeft.No, _
                       System.Windows.Forms.RightToLeft.Yes)
             '
