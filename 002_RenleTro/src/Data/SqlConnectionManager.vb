@@ -14,7 +14,7 @@ Namespace Data
 		End Sub
 #Region "Constants"
 		Public Const FULL_DATETIME_FORMAT As String = "yyyy-MM-ddTHH:mm:ss.fff"
-		Public Const FULL_TIMESPAN_FORMAT As String = "HH\:mm\:ss\.fffffff"
+		Public Const FULL_TIMESPAN_FORMAT As String = "hh\:mm\:ss\.fffffff"
 		Public Const STRING_QUOTE As Char = "'"c
 		Public Const NULL_VALUE As String = "NULL"
 #End Region

@@ -166,7 +166,6 @@ Namespace Logger
             Try
 
                 ' Write the message to the log file
-                Dim Msg As String = String.Format(Fmt, Params)
                 Return LogMessageToFile(Timestamp, FormatMessage(Timestamp, Level, Fmt, Params))
 
             Catch E As Exception

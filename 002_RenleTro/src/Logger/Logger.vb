@@ -127,7 +127,7 @@ Namespace Logger
             End Try
 
             ' Fields are separated by "~"; with Fmt "Thread {0}" and Params {"W1"} the result is
-            ' "<timestamp>~WarnMsg~Thread W1".
+            ' "<timestamp>~Warning~Thread W1".
             Return _
                 String.Format("{0}~{1}~{2}", Timestamp.ToString(mTimestampFormat), Level, RetStr)
 

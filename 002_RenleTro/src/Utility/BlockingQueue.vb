@@ -298,7 +298,8 @@ Public Class BlockingQueue(Of T)
                 ' Something can be dequeued
                 mWaitDequeue.Set()
 
-            ElseIf (mCount = mSize) Then
+            End If
+            If (mCount = mSize) Then
 
                 ' Q is full - don't let anyone put anything in
                 mWaitEnqueue.Reset()
@@ -334,7 +335,8 @@ Public Class BlockingQueue(Of T)
                 ' Someone can put something in
                 mWaitEnqueue.Set()
 
-            ElseIf (mCount = 0) Then
+            End If
+            If (mCount = 0) Then
 
                 ' Don't let anyone get anything out - nothing is in
                 mWaitDequeue.Reset()
