@@ -127,7 +127,6 @@ Public Module Program
         End Try
 
         Dim listener As New TcpListener(IPAddress.Loopback, s.Port)
-        listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         listener.Start()
         Console.WriteLine("listening on 127.0.0.1:" & s.Port & " (serial " & s.Serial & ", " & s.Antennas & " antennas, " & s.Tags.Count & " tags)")
         Dim n = 0

@@ -229,15 +229,12 @@ Public Class ReaderSession
                 Case 186 : s.InvSpecId = U16(b, q) : ok = Parse(b, q + 3, pe)
                 Case 222 : mCurAnt = U16(b, q) : ok = Parse(b, q + 2, pe)
                 Case 223
-                    If mConfiguring Then
-                        mRx(mCurAnt) = U16(b, q)
-                        Console.WriteLine("  antenna {0}: ReceiverSensitivity index {1} = {2}", mCurAnt, U16(b, q), TableText(RxValue(U16(b, q)), 1, -80))
-                    End If
+                    ' kept from SET_READER_CONFIG; an ROSpec's antenna settings are only shown
+                    If mConfiguring Then mRx(mCurAnt) = U16(b, q)
+                    Console.WriteLine("  antenna {0}: ReceiverSensitivity index {1} = {2}", mCurAnt, U16(b, q), TableText(RxValue(U16(b, q)), 1, -80))
                 Case 224
-                    If mConfiguring Then
-                        mTx(mCurAnt) = {U16(b, q), U16(b, q + 2), U16(b, q + 4)}
-                        Console.WriteLine("  antenna {0}: HopTableID {1}, ChannelIndex {2}, TransmitPower index {3} = {4}", mCurAnt, U16(b, q), U16(b, q + 2), U16(b, q + 4), TableText(TxValue(U16(b, q + 4)), 100, 0))
-                    End If
+                    If mConfiguring Then mTx(mCurAnt) = {U16(b, q), U16(b, q + 2), U16(b, q + 4)}
+                    Console.WriteLine("  antenna {0}: HopTableID {1}, ChannelIndex {2}, TransmitPower index {3} = {4}", mCurAnt, U16(b, q), U16(b, q + 2), U16(b, q + 4), TableText(TxValue(U16(b, q + 4)), 100, 0))
                 Case 330, 331 : ok = Parse(b, q + 1, pe)
                 Case 237 : s.ReportTrigger = b(q) : s.ReportN = U16(b, q + 1) : ok = Parse(b, q + 3, pe)
                 Case 238 : s.Content = U16(b, q) : ok = Parse(b, q + 2, pe)
@@ -347,8 +344,8 @@ Public Class ReaderSession
         If (c And &H4000) <> 0 Then w.Tv(14).U16(1)
         If (c And &H2000) <> 0 Then w.Tv(10).U16(s.InvSpecId)
         If (c And &H1000) <> 0 Then w.Tv(1).U16(t.Antenna)
-        If (c And &H800) <> 0 Then w.Tv(6).U8(t.Rssi)
-        If (c And &H400) <> 0 Then w.Tv(7).U16(TxOf(t.Antenna)(1))
+        If (c And &H800) <> 0 Then w.Tv(7).U16(TxOf(t.Antenna)(1))
+        If (c And &H400) <> 0 Then w.Tv(6).U8(t.Rssi)
         If (c And &H200) <> 0 Then w.Tv(2).U64(now)
         If (c And &H100) <> 0 Then w.Tv(4).U64(now)
         If (c And &H80) <> 0 Then w.Tv(8).U16(1)

@@ -153,8 +153,8 @@ Public Class Form1
     Protected Overrides Sub OnFormClosing(e As System.Windows.Forms.FormClosingEventArgs)
         MyBase.OnFormClosing(e)
         If rdrMgr IsNot Nothing Then
-            Dim result = rdrMgr.Shutdown(40)
-            tmanager.Stop()
+            Dim result = rdrMgr.ShutdownWithWait(40)
+            tmanager.Shutdown()
         End If
     End Sub
 
@@ -165,19 +165,19 @@ Public Class Form1
             Dim d As New ReaderManager.ConnectionStatusChangedDelegate(AddressOf Connect_Status_Changed)
             BeginInvoke(d, New Object() {reader, isConnected})
         Else
-            If DisplayList.ContainsKey(reader.Name) Then
-                Dim ReaderOnList As ReaderDisplay = DisplayList.Item(reader.Name)
+            If DisplayList.ContainsKey(reader.SerialNumber) Then
+                Dim ReaderOnList As ReaderDisplay = DisplayList.Item(reader.SerialNumber)
                 ReaderOnList.State = isConnected
-                ReaderOnList.License = CInt(reader.IsAutoStartEnabled)
-                ReaderOnList.MaxAnt = reader.MaxAntennaCount
+                ReaderOnList.License = CInt(reader.IsLicenseValid)
+                ReaderOnList.MaxAnt = reader.NumAntennas
                 ReaderOnList.Hub1 = reader.ReaderConfig.HubConfigurations(1)
                 ReaderOnList.Hub2 = reader.ReaderConfig.HubConfigurations(2)
                 ReaderOnList.Hub3 = reader.ReaderConfig.HubConfigurations(3)
                 ReaderOnList.Hub4 = reader.ReaderConfig.HubConfigurations(4)
                 ObjectListView1.Refresh()
             End If
-            If reader.IsAutoStartEnabled Then
-                reader.Connect(10)
+            If reader.IsLicenseValid Then
+                reader.Start()
             End If
         End If
     End Sub
@@ -197,7 +197,7 @@ Public Class Form1
             Dim r = DisplayList.Item(readerName)
             If r IsNot Nothing Then
                 For Each t As TagActivity In tagData
-                    If r.UpdateLastTagRead(t.Antenna, t.TagEpc) Then
+                    If r.UpdateLastTagRead(t.Antenna, t.EPCTag.ToString()) Then
                         ObjectListView2.Refresh()
                     End If
                 Next
@@ -390,7 +390,7 @@ Public Class Form1
                             If Not LLRPRdrsList.Item(sn).IsRunning AndAlso ReadersInfo.Enabled Then
                                 LLRPRdrsList.Item(sn).Start()
                             ElseIf Not ReadersInfo.Enabled Then
-                                Dim stopped As Boolean = LLRPRdrsList.Item(sn).Shutdown(40)
+                                Dim stopped As Boolean = LLRPRdrsList.Item(sn).ShutdownWithWait(40)
                             End If
                         End If
                 End Select

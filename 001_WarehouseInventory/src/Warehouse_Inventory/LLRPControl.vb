@@ -573,14 +573,14 @@ Partial Public Class LLRPControl
     ''' </summary>
     Protected Overrides Sub ThreadMain()
         'wait event list
-        Dim ReaderWaitHandles() As WaitHandle = New WaitHandle() {Me.StopEvent, mEventQueue.WaitHandle, mTagReportDataQueue.WaitHandle, mPollReader}
+        Dim ReaderWaitHandles() As WaitHandle = New WaitHandle() {Me.ShutdownEvent, mEventQueue.WaitDequeue, mTagReportDataQueue.WaitDequeue, mPollReader}
         Dim ThreadDone As Boolean = False
         Dim WaitResult As Integer = 0
         Dim PollCount As Integer = 0
 
         Do
             Try
-                If (Me.StopEvent.WaitOne(0, False) = True) Then
+                If (Me.ShutdownEvent.WaitOne(0, False) = True) Then
                     ThreadDone = True
                 ElseIf (Me.IsConnected = False) Then
                     'manage reader
@@ -698,6 +698,9 @@ Partial Public Class LLRPControl
                 ' Always ends in Idle, whatever the delete returned.
                 Dim Success As Boolean = Me.HandleInventoryStop()
                 SetState(CtrlState.Idle)
+
+            Case CtrlEventId.GetReaderStatus
+                Me.HandleGetReaderStatus()
 
         End Select
     End Sub
@@ -935,7 +938,7 @@ Partial Public Class LLRPControl
     Protected Sub mLLRPComm_OnROAccessReportReceived(ByVal sender As LLRPComm, ByVal ROAccessReport As RO_ACCESS_REPORT)
         If (ROAccessReport IsNot Nothing) Then
             ' Reports are only queued here; ThreadMain processes them later on the control thread.
-            mTagReportDataQueue.EnqueueAndRemoveFromClass(ROAccessReport.TagReportData, 100)
+            mTagReportDataQueue.TryEnqueue(ROAccessReport.TagReportData, 100)
         End If
     End Sub
     Protected Sub mLLRPComm_OnReaderEventNotification(ByVal sender As LLRPComm, ByVal ReaderEventNtfData As ReaderEventNotificationData)

@@ -5,18 +5,27 @@ Namespace Warehouse_Inventory
 ''' BinaryFormatter in Clone needs this attribute, and AntennaConfig must be serializable too.
 ''' </summary>
 <Serializable>
+<Global.System.Data.Linq.Mapping.Table(Name:="Readers")>
 Public Class ReaderInfo : Implements ICloneable
+    <Global.System.Data.Linq.Mapping.Column(IsPrimaryKey:=True)>
     Public Property SerialNumber As String
+    <Global.System.Data.Linq.Mapping.Column>
     Public Property Enabled As Boolean
+    <Global.System.Data.Linq.Mapping.Column>
     Public Property IPAddress As String
-    Public Property Name As String
+    <Global.System.Data.Linq.Mapping.Column>
+    Public Property ReaderName As String
+    <Global.System.Data.Linq.Mapping.Column>
+    Public Property MACAddress As String
+    <Global.System.Data.Linq.Mapping.Column>
     Public Property License As String
-    Public Property Antennas As AntennaConfig()
+    <Global.System.Data.Linq.Mapping.Association(ThisKey:="SerialNumber", OtherKey:="ReaderId")>
+    Public Property AntennaConfigs As New Global.System.Data.Linq.EntitySet(Of AntennaConfig)
 
     ''' <summary>
     ''' Each call builds a new control that feeds tag reads into the given queue.
     ''' </summary>
-    Public Shared Function CreateControl(IPAddress As String, License As String, TagQueue As BlockingQueue(Of TagActivity)) As LLRPControl
+    Public Shared Function CreateControl(IPAddress As String, License As String, TagQueue As RenleTro.Utility.BlockingQueue(Of TagActivity)) As LLRPControl
         Return New LLRPControl(IPAddress, License, TagQueue)
     End Function
 

@@ -62,7 +62,7 @@ Public Class ReaderManager
 #Region "Methods"
     Protected Overrides Sub ThreadMain()
         ' Only the shutdown signal is waited on, so WaitAny returns 0 or WaitTimeout.
-        Dim WaitHandles() As WaitHandle = {ShutdownSignal}
+        Dim WaitHandles() As WaitHandle = {ShutdownEvent}
         Dim Break As Boolean = False
         Dim WaitResult As Integer = WaitHandle.WaitTimeout
         Dim WaitStatus As Integer
@@ -72,7 +72,7 @@ Public Class ReaderManager
             Try
                 ' A zero timeout polls without blocking; Continue Do jumps to the Loop Until test,
                 ' which ends the loop.
-                If ShutdownSignal.WaitOne(0, False) Then
+                If ShutdownEvent.WaitOne(0, False) Then
                     Break = True
                     Continue Do
                 End If
@@ -84,7 +84,7 @@ Public Class ReaderManager
                     Case Else 'Error
                 End Select
             Catch ex As Exception
-                Logger.Log(LogLevel.Trace, "Error in {0}: {1}", Me.Name, ShowException(ex))
+                Log(LogLevel.Debug, "Error in {0}: {1}", Me.Name, ex.ToString())
             End Try
         Loop Until Break
 
@@ -97,21 +97,21 @@ Public Class ReaderManager
             Dim ctrl As LLRPControl = ReaderInfo.CreateControl(Reader.IPAddress, Reader.License, mTagQueue)
             ' Handlers are attached before Connect so events raised while connecting are
             ' forwarded.
-            AddHandler ctrl.TagsRead, AddressOf reader_TagsRead
+            AddHandler ctrl.RFIDTagsRead, AddressOf reader_TagsRead
             AddHandler ctrl.ConnectionStatusChanged, AddressOf reader_ConnectionStatusChanged
-            AddHandler ctrl.StatusChanged, AddressOf reader_StatusChanged
-            ctrl.Connect()
+            AddHandler ctrl.StatusChange, AddressOf reader_StatusChanged
+            ctrl.Start()
 
             ' Only enabled antennas are configured; the reader is connected first.
-            For Each Config As AntennaConfig In Reader.Antennas
+            For Each Config As AntennaConfig In Reader.AntennaConfigs
                 If Config.Enabled Then
-                    ctrl.SetAntennaProperties(Config.AntennaNumber, Config.TxPower_dBm, Config.RxSens_dBm)
+                    ctrl.SetAntennaConfiguration(Config.AntennaNumber, Config.TxPower_dBm, Config.RxSens_dBm)
                 End If
             Next
 
             ' Disabled readers are still connected and configured but never start reading.
             If Reader.Enabled Then
-                ctrl.startReading()
+                ctrl.StartInventory(0) ' §7.9: no mode is given; mode 0 (ImpinjAUTOMode) reads until stopped
             End If
             ' SortedList.Add throws on a duplicate or Nothing serial number, after this control
             ' has already connected.
@@ -124,19 +124,19 @@ Public Class ReaderManager
         For Each Ctrl As LLRPControl In mControls.Values
             ' Handlers come off before Disconnect so the disconnect does not trigger the reconnect
             ' in reader_ConnectionStatusChanged.
-            RemoveHandler Ctrl.TagsRead, AddressOf reader_TagsRead
+            RemoveHandler Ctrl.RFIDTagsRead, AddressOf reader_TagsRead
             RemoveHandler Ctrl.ConnectionStatusChanged, AddressOf reader_ConnectionStatusChanged
-            RemoveHandler Ctrl.StatusChanged, AddressOf reader_StatusChanged
+            RemoveHandler Ctrl.StatusChange, AddressOf reader_StatusChanged
 
-            Ctrl.Disconnect()
+            Ctrl.ShutdownWithWait()
         Next
     End Sub
 
     Private Sub reader_ConnectionStatusChanged(sender As LLRPControl, IsConnected As Boolean)
         ' Listeners hear about the change before any reconnect is tried.
         RaiseEvent ConnectionStatusChanged(sender, IsConnected)
-        If sender.Disconnected Then
-            sender.Connect(Timeout:=4000)
+        If Not sender.IsConnected Then
+            sender.Start()
         End If
     End Sub
 
@@ -145,7 +145,7 @@ Public Class ReaderManager
 
     Private Sub reader_TagsRead(sender As LLRPControl, TagList As List(Of TagActivity))
         ' The serial number reported is the reader's own, not the key in mReaders.
-        RaiseEvent TagsRead(DirectCast(sender, LLRPControl).LLRPRdr.SerialNumber, TagList)
+        RaiseEvent TagsRead(DirectCast(sender, LLRPControl).SerialNumber, TagList)
     End Sub
 #End Region
 End Class

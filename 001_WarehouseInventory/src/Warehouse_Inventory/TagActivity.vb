@@ -51,7 +51,7 @@ Public Class TagActivity
             If SerializedTID Is Nothing OrElse SerializedTID.Count = 0 Then
                 Return Nothing
             End If
-            Return RenleTro.Utility.ArrayEx.AsString(SerializedTID.ToArray, " ", "")
+            Return RenleTro.Utility.ArrayEx.AsString(SerializedTID.ToArray, "X4", " ")
         End Get
     End Property
 
@@ -69,7 +69,7 @@ Public Class TagActivity
             If EPCTag IsNot Nothing Then
                 s = String.Format("Tag: {0}, Antenna: {1}, RSSI: {2}", EPCTag.ToString, Antenna, RSSI)
                 If SerializedTID IsNot Nothing Then
-                    s = s + ", TID: " + RenleTro.Utility.ArrayEx.AsString(SerializedTID.ToArray, " ", "") + ""
+                    s = s + ", TID: " + RenleTro.Utility.ArrayEx.AsString(SerializedTID.ToArray, "X4", " ") + ""
                 End If
                 If WriteResult IsNot Nothing Then
                     ' The cast makes ToString print the enum name rather than the number.

@@ -138,7 +138,7 @@ Public Class TagLogManager
     ''' </summary>
     Public Function LogTagObservation(ByVal TagObs As TagObservation) As Boolean
         If mInputQueue.IsFull Then
-            LogPrint(LogLevel.Warning, My.Resources.TagLogManagerTe_LogMessage & mInputQueue.Count.ToString())
+            Log(LogLevel.Warning, My.Resources.TagLogManagerTe_LogMessage & mInputQueue.Count.ToString())
             Return True
         End If
         mInputQueue.Enqueue(TagObs.Clone())
@@ -200,7 +200,7 @@ Public Class TagLogManager
         ' Order matters: the Select below maps index 2 (WaitHandleCount - 1) to control messages
         ' and index 1 (WaitHandleCount - 2) to observations, so reordering this array or changing
         ' its length breaks that mapping.
-        Dim WaitHandles As WaitHandle() = {Me, mInputQueue, mCtlMsgQueue}
+        Dim WaitHandles As WaitHandle() = {ShutdownEvent, mInputQueue.WaitDequeue, mCtlMsgQueue.WaitDequeue}
 
         Dim WaitHandleCount As Integer = 3
         Dim WaitHandleIndex As Integer
@@ -211,7 +211,7 @@ Public Class TagLogManager
             Try
                 ' A signal on the thread's own handle ends the loop, so WrapUp and the Stopped
                 ' state run only after leaving it.
-                If CType(Me, WaitHandle).WaitOne(Core.EmbeddedBlob.ReadInt32(4220), Core.EmbeddedBlob.ReadInt32(4224) <> 0) Then
+                If ShutdownEvent.WaitOne(Core.EmbeddedBlob.ReadInt32(4220), Core.EmbeddedBlob.ReadInt32(4224) <> 0) Then
 
                     ShutDown = True
                     Continue Do
@@ -251,7 +251,7 @@ Public Class TagLogManager
                 ' The loop keeps running after an exception, and SetState raises one StatusChange
                 ' for repeated errors in a row.
                 SetState(CtrlState.Errored)
-                LogPrint(LogLevel.Error, Core.ResourceLoader.GetString(4897), ex.ToString)
+                Log(LogLevel.Error, Core.ResourceLoader.GetString(4897), ex.ToString)
             End Try
         Loop
 
@@ -335,11 +335,11 @@ Public Class TagLogManager
             End If
 
             Try
-                SQL = String.Format(Core.ResourceLoader.GetString(5214), SQLSafe(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4332), Core.EmbeddedBlob.ReadInt32(4336) <> 0))
-                Reader = ExecuteReader(SQL)
+                SQL = String.Format(Core.ResourceLoader.GetString(5214), AsValueString(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4332), Core.EmbeddedBlob.ReadInt32(4336) <> 0))
+                Reader = ExecuteQuery(SQL)
             Catch ex As Exception
                 Result = False
-                LogPrint(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
+                Log(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
             End Try
 
             ' A failed lookup leaves Reader as Nothing, and the method returns False without
@@ -357,17 +357,17 @@ Public Class TagLogManager
                 WriteLog = True
                 Try
                     SQL = String.Format(Core.ResourceLoader.GetString(5442),
-                                        SQLDate(TagObs.Timestamp, Core.ResourceLoader.GetString(5758), Core.EmbeddedBlob.ReadInt32(4372) <> 0),
-                                        SQLSafe(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4380), Core.EmbeddedBlob.ReadInt32(4384) <> 0),
-                                        SQLSafe(TagObs.LocationName, Core.EmbeddedBlob.ReadInt32(4392), Core.EmbeddedBlob.ReadInt32(4396) <> 0),
-                                        SQLSafe(TagObs.EPC, Core.EmbeddedBlob.ReadInt32(4404), Core.EmbeddedBlob.ReadInt32(4408) <> 0),
-                                        SQLSafe(TagObs.ReaderId, Core.EmbeddedBlob.ReadInt32(4416), Core.EmbeddedBlob.ReadInt32(4420) <> 0),
+                                        AsValueString(TagObs.Timestamp, Core.ResourceLoader.GetString(5758), Core.EmbeddedBlob.ReadInt32(4372) <> 0),
+                                        AsValueString(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4380), Core.EmbeddedBlob.ReadInt32(4384) <> 0),
+                                        AsValueString(TagObs.LocationName, Core.EmbeddedBlob.ReadInt32(4392), Core.EmbeddedBlob.ReadInt32(4396) <> 0),
+                                        AsValueString(TagObs.EPCData, Core.EmbeddedBlob.ReadInt32(4404), Core.EmbeddedBlob.ReadInt32(4408) <> 0),
+                                        AsValueString(TagObs.ReaderId, Core.EmbeddedBlob.ReadInt32(4416), Core.EmbeddedBlob.ReadInt32(4420) <> 0),
                                         CStr(TagObs.Antenna),
                                         CStr(TagObs.RSSI))
                     Dim RowsAffected As Integer = ExecuteNonQuery(SQL)
                 Catch ex As Exception
                     Result = False
-                    LogPrint(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
+                    Log(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
                 End Try
             ElseIf Reader.HasRows Then
                 ' Only the first matching row is compared; any further rows for the same tag are
@@ -384,16 +384,16 @@ Public Class TagLogManager
                     WriteLog = True
                     Try
                         SQL = String.Format(Core.ResourceLoader.GetString(5837),
-                                            SQLDate(TagObs.Timestamp, Core.ResourceLoader.GetString(5758), Core.EmbeddedBlob.ReadInt32(4492) <> 0),
-                                            SQLSafe(TagObs.LocationName, Core.EmbeddedBlob.ReadInt32(4500), Core.EmbeddedBlob.ReadInt32(4504) <> 0),
-                                            SQLSafe(TagObs.ReaderId, Core.EmbeddedBlob.ReadInt32(4512), Core.EmbeddedBlob.ReadInt32(4516) <> 0),
+                                            AsValueString(TagObs.Timestamp, Core.ResourceLoader.GetString(5758), Core.EmbeddedBlob.ReadInt32(4492) <> 0),
+                                            AsValueString(TagObs.LocationName, Core.EmbeddedBlob.ReadInt32(4500), Core.EmbeddedBlob.ReadInt32(4504) <> 0),
+                                            AsValueString(TagObs.ReaderId, Core.EmbeddedBlob.ReadInt32(4512), Core.EmbeddedBlob.ReadInt32(4516) <> 0),
                                             CStr(TagObs.Antenna),
                                             CStr(TagObs.RSSI),
-                                            SQLSafe(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4532), Core.EmbeddedBlob.ReadInt32(4536) <> 0))
+                                            AsValueString(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4532), Core.EmbeddedBlob.ReadInt32(4536) <> 0))
                         ExecuteNonQuery(SQL)
                     Catch ex As Exception
                         Result = False
-                        LogPrint(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
+                        Log(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
                     End Try
                 End If
             End If
@@ -406,17 +406,17 @@ Public Class TagLogManager
                 End If
                 Try
                     SQL = String.Format(Core.ResourceLoader.GetString(6095),
-                                        SQLDate(TagObs.Timestamp, Core.ResourceLoader.GetString(5758), Core.EmbeddedBlob.ReadInt32(4568) <> 0),
-                                        SQLSafe(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4576), Core.EmbeddedBlob.ReadInt32(4580) <> 0),
-                                        SQLSafe(TagObs.LocationName, Core.EmbeddedBlob.ReadInt32(4588), Core.EmbeddedBlob.ReadInt32(4592) <> 0),
-                                        SQLSafe(TagObs.EPC, Core.EmbeddedBlob.ReadInt32(4600), Core.EmbeddedBlob.ReadInt32(4604) <> 0),
-                                        SQLSafe(TagObs.ReaderId, Core.EmbeddedBlob.ReadInt32(4612), Core.EmbeddedBlob.ReadInt32(4616) <> 0),
+                                        AsValueString(TagObs.Timestamp, Core.ResourceLoader.GetString(5758), Core.EmbeddedBlob.ReadInt32(4568) <> 0),
+                                        AsValueString(TagObs.TagID, Core.EmbeddedBlob.ReadInt32(4576), Core.EmbeddedBlob.ReadInt32(4580) <> 0),
+                                        AsValueString(TagObs.LocationName, Core.EmbeddedBlob.ReadInt32(4588), Core.EmbeddedBlob.ReadInt32(4592) <> 0),
+                                        AsValueString(TagObs.EPCData, Core.EmbeddedBlob.ReadInt32(4600), Core.EmbeddedBlob.ReadInt32(4604) <> 0),
+                                        AsValueString(TagObs.ReaderId, Core.EmbeddedBlob.ReadInt32(4612), Core.EmbeddedBlob.ReadInt32(4616) <> 0),
                                         CStr(TagObs.Antenna),
                                         CStr(TagObs.RSSI))
                     Dim LogRowsAffected As Integer = ExecuteNonQuery(SQL)
                 Catch ex As Exception
                     Result = False
-                    LogPrint(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
+                    Log(LogLevel.Error, Core.ResourceLoader.GetString(5323), SQL, ex.ToString)
                 End Try
             End If
 

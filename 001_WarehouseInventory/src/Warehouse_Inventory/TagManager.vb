@@ -29,6 +29,13 @@ Namespace Warehouse_Inventory
     Private mTagProfiles As SortedList(Of String, TagProfile)
     Private mWarehouseDB As RFIDWarehouseDB
 
+    ''' <summary>
+    ''' GE240 tags decode as GE240 from the first read on.
+    ''' </summary>
+    Public Sub New()
+      GE240Factory.Register()
+    End Sub
+
     Public Overrides ReadOnly Property Name() As String
       Get
         Return "TagManager"
@@ -42,8 +49,8 @@ Namespace Warehouse_Inventory
     ''' </summary>
     Protected Overrides Sub ThreadMain()
       Dim [Handles](1) As System.Threading.WaitHandle
-      [Handles](0) = StopEvent
-      [Handles](1) = mDataQueue.ItemReadyHandle
+      [Handles](0) = ShutdownEvent
+      [Handles](1) = mDataQueue.WaitDequeue
 
       Dim ExitLoop As Boolean = False
       Dim Timeout As Integer = NO_TIMEOUT
@@ -53,11 +60,11 @@ Namespace Warehouse_Inventory
       Do
         Try
           While Not mDataQueue.IsEmpty
-            ProcessTagActivity(mDataQueue.PopTimeout(ITEM_POP_TIMEOUT))
+            ProcessTagActivity(mDataQueue.Dequeue(ITEM_POP_TIMEOUT))
           End While
 
           ' Reads queued during this wait are handled on the next pass.
-          If StopEvent.WaitOne(ITEM_POP_TIMEOUT, False) Then
+          If ShutdownEvent.WaitOne(ITEM_POP_TIMEOUT, False) Then
             ' The stop event is set
             ExitLoop = True
           End If
@@ -72,28 +79,28 @@ Namespace Warehouse_Inventory
 
 
     Private Sub CleanupThread()
-      mTagLog.CloseOpenObservations(0)
+      mTagLog.ShutdownWithWait()
 
     End Sub
 
 
     Private Sub InitializeThread()
-      ' Configured antennas come first and database readers are added after them by Name.
-      ' SortedList.Add throws on a duplicate name, and that exception is raised outside the
+      ' Configured antennas come first and database readers are added after them by LocationId.
+      ' SortedList.Add throws on a duplicate LocationId, and that exception is raised outside the
       ' guarded loop.
       mAntennaConfig = GetAntennaConfigurations()
       mTagLog = New TagLogManager
       mTagProfiles = GetTagProfiles()
 
-      mWarehouseDB = New RFIDWarehouseDB(Settings.GetDefaultConnectionString())
+      mWarehouseDB = New RFIDWarehouseDB(My.Settings.LocalDbConnectionString)
 
       Dim Rc = (From Reader As Warehouse_Inventory.AntennaConfig In mWarehouseDB.ReaderConfiguration)
 
       For Each Reader As AntennaConfig In Rc
-        mAntennaConfig.Add(Reader.Name, Reader)
+        mAntennaConfig.Add(Reader.LocationId, Reader)
       Next
 
-      mTagLog.Initialize()
+      mTagLog.Start()
 
     End Sub
 
@@ -106,21 +113,21 @@ Namespace Warehouse_Inventory
     Private Sub ProcessArrivalTagActivity(TA As TagActivity)
       Dim LocationName As String = Elements.UnknownLocation
       ' A reader number with no configured entry is still logged, under the unknown location.
-      If mAntennaConfig.ContainsKey(TA.ReaderNumber) Then
-        LocationName = mAntennaConfig(TA.ReaderNumber).LocationName
+      If mAntennaConfig.ContainsKey(TA.LocationId) Then
+        LocationName = mAntennaConfig(TA.LocationId).LocationName
       End If
 
       ' The timestamp is the time the read is processed here, not the time the reader saw the tag.
-      Dim [TO] As TagObservation = TagObservation.Create(DateTime.Now, TA.EPCTag, TA.ReaderNumber, TA.Antenna, TA.RSSI, LocationName, TagObservation.ObservationType.Arrival)
+      Dim [TO] As TagObservation = New TagObservation(DateTime.Now, TA.EPCTag.ToString(), TA.ReaderNumber, TA.Antenna, TA.RSSI, LocationName, TagObservation.ObservationType.Visibility)
 
-      Dim DBProcess As Boolean = mTagLog.ProcessTagObservation([TO])
+      Dim DBProcess As Boolean = mTagLog.LogTagObservation([TO])
       ' A profile is created the first time a tag ID is seen, so the first observation also
       ' reaches it.
-      If Not mTagProfiles.ContainsKey([TO].EpcTagId) Then
-        mTagProfiles.Add([TO].EpcTagId, CreateTagProfile([TO].EpcTag))
+      If Not mTagProfiles.ContainsKey([TO].TagId) Then
+        mTagProfiles.Add([TO].TagId, CreateTagProfile([TO].EPCData))
       End If
 
-      mTagProfiles([TO].EpcTagId).ProcessObservation([TO])
+      mTagProfiles([TO].TagId).ProcessObservation([TO])
 
     End Sub
 

@@ -7,7 +7,7 @@ Public Class frmEditReader
 	''' The same context is used to load, check and update, so a fetched row stays tracked until
 	''' SubmitChanges.
 	''' </summary>
-	Dim _CodeDB As New RFIDWarehouseDB(My.Resources.ConnectionString)
+	Dim _CodeDB As New RFIDWarehouseDB(My.Settings.LocalDbConnectionString)
 	Dim _RdrSN As String
 	Dim _RdrInfo As ReaderInfo
 	Dim vldrReaderInfo As RenleTro.Windows.Forms.FormValidator
@@ -66,7 +66,7 @@ Public Class frmEditReader
 	''' <param name="e"></param>
 	''' <remarks></remarks>
 	Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OkButton.Click
-		If vldrReaderInfo.ValidateForm Then
+		If vldrReaderInfo.AllControlsAreValid Then
 			' If we made it here, then all fields have been validated to allow
 			' the changes to be saved.
 
@@ -127,7 +127,7 @@ Public Class frmEditReader
 	Private Sub FormValidationHandler(ByVal control As Control, ByVal IsValid As Boolean)
 		' OK stays enabled only while the whole form is valid, and this is rechecked after every
 		' control is validated.
-		OkButton.Enabled = vldrReaderInfo.ValidateForm
+		OkButton.Enabled = vldrReaderInfo.AllControlsAreValid
 	End Sub
 #End Region
 
@@ -158,11 +158,11 @@ Public Class frmEditReader
 
 		' Set form values from readerinfo variables.
 		ReaderEnabledCheckBox.Checked = _rdr.Enabled
-		Call vldrReaderInfo.SetControl(SerialNumberTextBox, _rdr.SerialNumber, My.Resources.ReaderSerialNumberValidationFailedMessage, True)
-		Call vldrReaderInfo.SetControl(NameTextBox, _rdr.ReaderName, My.Resources.ReaderNameValidationFailedMessage, True)
-		Call vldrReaderInfo.SetControl(MacAddressTextBox, _rdr.MACAddress, My.Resources.ReaderMACAddressValidationFailedString, True)
-		Call vldrReaderInfo.SetControl(LicenseRichTextBox, _rdr.License)
-		Call vldrReaderInfo.SetControl(IpAddressTextBox, _rdr.IPAddress)
+		Call vldrReaderInfo.AddCustomRegEx(SerialNumberTextBox, _rdr.SerialNumber, SERIAL_NUMBER_PATTERN)
+		Call vldrReaderInfo.AddNotBlank(NameTextBox, _rdr.ReaderName)
+		Call vldrReaderInfo.AddNotBlank(MacAddressTextBox, _rdr.MACAddress)
+		Call vldrReaderInfo.AddCustom(LicenseRichTextBox, _rdr.License, Nothing)
+		Call vldrReaderInfo.AddCustom(IpAddressTextBox, _rdr.IPAddress, Nothing)
 
 	End Sub
 
@@ -185,7 +185,7 @@ Public Class frmEditReader
 		' Validate IP Address
 		Dim ipAddress As String = Trim(IpAddressTextBox.Text)
 		' The duplicate IP check runs only when the IP field passes its validator.
-		If vldrReaderInfo.ValidateControl(IpAddressTextBox) Then
+		If vldrReaderInfo.IsControlValid(IpAddressTextBox) Then
 			' Excluding this reader's own serial lets an existing reader keep its current IP
 			' without being reported as a duplicate.
 			Dim _rdrQuery As IQueryable(Of ReaderInfo) = _
@@ -199,7 +199,7 @@ Public Class frmEditReader
 
 		' Validate MAC Address
 		Dim macAddress As String = Trim(MacAddressTextBox.Text)
-		If vldrReaderInfo.ValidateControl(MacAddressTextBox) Then
+		If vldrReaderInfo.IsControlValid(MacAddressTextBox) Then
 			Dim _rdrQuery As IQueryable(Of ReaderInfo) = _
 				_CodeDB.Readers.Where(Function(rdr) rdr.MACAddress = macAddress AndAlso rdr.SerialNumber <> serialNumber).Select(Function(rdr) rdr)
 			If _rdrQuery.Count > 0 Then
@@ -219,7 +219,7 @@ Public Class frmEditReader
 	''' <remarks></remarks>
 	Private Sub PopulateMemberVariable()
 		' Set member variables with values read from form.
-		If vldrReaderInfo.ValidateForm Then
+		If vldrReaderInfo.AllControlsAreValid Then
 			' The caller reads the entered values through RdrInfo after the dialog closes.
 			_RdrInfo = New ReaderInfo
 			_RdrInfo.SerialNumber = Trim(SerialNumberTextBox.Text)

@@ -116,8 +116,8 @@ Partial Public Class frmMain
         mReaderManager = New ReaderManager(mDatabaseReaders, mTagManager.mDataQueue)
 
         'Attach all the necessary events from readermanager to the form
-        AddHandler mReaderManager.mConnectionChanged, AddressOf ConnectionStatusChanged
-        AddHandler mReaderManager.mTagsRead, AddressOf TagDataReceived
+        AddHandler mReaderManager.ConnectionStatusChanged, AddressOf ConnectionStatusChanged
+        AddHandler mReaderManager.TagsRead, AddressOf TagDataReceived
 
         'Start the reader manager
         mReaderManager.Start()
@@ -132,7 +132,7 @@ Partial Public Class frmMain
         MyBase.OnFormClosing(e)
 
         'Stop all the threads
-        ThreadManager.FinishAll(30000, mReaderManager, mTagManager)
+        ThreadManager.ShutdownThreads(30000, mReaderManager, mTagManager)
     End Sub
 
 #End Region
@@ -152,17 +152,18 @@ Partial Public Class frmMain
         'Find the connected state
         If mDisplayedReaders.ContainsKey(Control.SerialNumber) Then
             LocDisplay = mDisplayedReaders(Control.SerialNumber)
+            mManagers(Control.SerialNumber) = Control
             LocDisplay.State = State
-            LocDisplay.License = CInt(Control.LicenseduS)
-            LocDisplay.MaxAnt = Control.MaxAnt
-            LocDisplay.Hub1 = Control.ReaderConfig.HubConfigurations(1)
-            LocDisplay.Hub2 = Control.ReaderConfig.HubConfigurations(2)
-            LocDisplay.Hub3 = Control.ReaderConfig.HubConfigurations(3)
-            LocDisplay.Hub4 = Control.ReaderConfig.HubConfigurations(4)
+            LocDisplay.License = CInt(Control.IsLicenseValid)
+            LocDisplay.MaxAnt = Control.NumAntennas
+            Control.ReaderConfig.HubConfigurations.TryGetValue(1, LocDisplay.Hub1)
+            Control.ReaderConfig.HubConfigurations.TryGetValue(2, LocDisplay.Hub2)
+            Control.ReaderConfig.HubConfigurations.TryGetValue(3, LocDisplay.Hub3)
+            Control.ReaderConfig.HubConfigurations.TryGetValue(4, LocDisplay.Hub4)
             ReaderListView.BuildList()
         End If
 
-        If Control.LicenseduS Then
+        If Control.IsLicenseValid Then
             Control.GetCapabilities(PRESENT_ALL)
         End If
 
@@ -188,17 +189,17 @@ Partial Public Class frmMain
         End If
 
         'Get the reader display for the reader that sent the tags
-        rdrc = mDisplayedReaders(SerialNumber)
+        mDisplayedReaders.TryGetValue(SerialNumber, rdrc)
         If rdrc Is Nothing Then
             Exit Sub
         End If
 
         'Update the last tag read on each antenna from the tag data
         For Each Tag As TagActivity In Tags
-            NewTag = New GalaxyTrack.GE.TagObservation(Now, Tag.EPCTag.ToString(), Tag.ReaderNumber, Tag.Antenna, Tag.RSSI, Tag.TagID, GalaxyTrack.GE.TagObservation.ObservationType.TagObserved)
+            NewTag = New GalaxyTrack.GE.TagObservation(Now, Tag.EPCTag.ToString(), Tag.ReaderNumber, Tag.Antenna, Tag.RSSI, Tag.LocationId, GalaxyTrack.GE.TagObservation.ObservationType.Visibility)
 
             'Display the tag information in the object listview.
-            If rdrc.UpdateLastTagRead(NewTag.Antenna, NewTag.EPC) = True Then
+            If rdrc.UpdateLastTagRead(NewTag.Antenna, NewTag.EPCData) = True Then
                 AntennaListView.BuildList()
             End If
         Next
@@ -375,7 +376,7 @@ Partial Public Class frmMain
         Dim rdrc As ReaderDisplay = CType(ReaderListView.SelectedObject, ReaderDisplay)
 
         SerialNumber = rdrc.SerialNumber
-        rdr = mDatabaseReaders(SerialNumber)
+        mDatabaseReaders.TryGetValue(SerialNumber, rdr)
         If rdr Is Nothing Then
             Exit Sub
         End If
@@ -396,10 +397,12 @@ Partial Public Class frmMain
                 ReaderListView.BuildList()
 
                 'Start or stop the reader control
-                If Not mManagers(SerialNumber).IsRunning AndAlso rdr.Enabled Then
-                    mManagers(SerialNumber).Start()
-                ElseIf Not rdr.Enabled Then
-                    mManagers(SerialNumber).Finish(30000)
+                If mManagers.ContainsKey(SerialNumber) Then
+                    If Not mManagers(SerialNumber).IsRunning AndAlso rdr.Enabled Then
+                        mManagers(SerialNumber).Start()
+                    ElseIf Not rdr.Enabled Then
+                        mManagers(SerialNumber).ShutdownWithWait(30000)
+                    End If
                 End If
             End If
         End Using

@@ -40,5 +40,60 @@ Namespace My.Resources
                 resourceCulture = value
             End Set
         End Property
+        Friend ReadOnly Property TagLogManagerTe_LogMessage() As String
+            Get
+                Return ResourceManager.GetString("TagLogManagerTe_LogMessage", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ReaderFormTitle() As String
+            Get
+                Return ResourceManager.GetString("ReaderFormTitle", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property NewReaderFormTitle() As String
+            Get
+                Return ResourceManager.GetString("NewReaderFormTitle", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property Reader_Form_Title_Addon() As String
+            Get
+                Return ResourceManager.GetString("Reader_Form_Title_Addon", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ReaderUpdateErrorMessage() As String
+            Get
+                Return ResourceManager.GetString("ReaderUpdateErrorMessage", resourceCulture)
+            End Get
+        End Property
+
+
+
+        Friend ReadOnly Property DuplicateSerialNumberErrorString() As String
+            Get
+                Return ResourceManager.GetString("DuplicateSerialNumberErrorString", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property DuplicateIPAddressErrorString() As String
+            Get
+                Return ResourceManager.GetString("DuplicateIPAddressErrorString", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property DuplicateMACAddresssErrorString() As String
+            Get
+                Return ResourceManager.GetString("DuplicateMACAddresssErrorString", resourceCulture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ProcessStateDialogTitle() As String
+            Get
+                Return ResourceManager.GetString("ProcessStateDialogTitle", resourceCulture)
+            End Get
+        End Property
     End Module
 End Namespace
