@@ -40,7 +40,7 @@ Partial Public Class LLRPControl
     ''' a hub's state has changed.
     ''' </summary>
     Public Sub GetCapabilities(ByVal RequestedData As Integer)
-        mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.GetReaderStatus, RequestedData))
+        mEventQueue.TryEnqueue(New CtrlEvent(CtrlEventId.GetReaderStatus, RequestedData))
     End Sub
 
     Private Sub HandleGetReaderStatus()
