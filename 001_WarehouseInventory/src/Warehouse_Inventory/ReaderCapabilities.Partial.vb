@@ -14,42 +14,34 @@ Partial Public Class ReaderCapabilities
 
         Public Function GetClosestRxSensitivityIndex(ByVal RxSensitivity_dBm As Integer) As UInt16
             If (Count = 0) Then Return 1
-            Return Entries(ClosestKey(RxSensitivity_dBm - MinimumPowerDbm))
+            Return Entries(ClosestKey(Entries, RxSensitivity_dBm - MinimumPowerDbm))
         End Function
 
         Public Function GetClosestRxSensitivity(ByVal RxSensitivity_dBm As Integer) As Integer
             If (Count = 0) Then Return RxSensitivity_dBm
-            Return dBm(ClosestKey(RxSensitivity_dBm - MinimumPowerDbm))
-        End Function
-
-        Private Function ClosestKey(ByVal Value As Integer) As UInt16
-            Dim Best As UInt16 = Entries.Keys(0)
-            For Each Key As UInt16 In Entries.Keys
-                If (Math.Abs(Key - Value) <= Math.Abs(Best - Value)) Then Best = Key
-            Next
-            Return Best
+            Return dBm(ClosestKey(Entries, RxSensitivity_dBm - MinimumPowerDbm))
         End Function
     End Class
 
     Partial Friend NotInheritable Class FrequencyLookupTable
         Public Function GetClosestPowerIndex(ByVal TxPower_dBm As Double) As UInt16
             If (Count = 0) Then Return 1
-            Return Entries(ClosestKey(TxPower_dBm * 100))
+            Return Entries(ClosestKey(Entries, TxPower_dBm * 100))
         End Function
 
         Public Function GetClosestPower(ByVal TxPower_dBm As Double) As Double
             If (Count = 0) Then Return TxPower_dBm
-            Return ClosestKey(TxPower_dBm * 100) / 100
-        End Function
-
-        Private Function ClosestKey(ByVal Value As Double) As UInt16
-            Dim Best As UInt16 = Entries.Keys(0)
-            For Each Key As UInt16 In Entries.Keys
-                If (Math.Abs(Key - Value) <= Math.Abs(Best - Value)) Then Best = Key
-            Next
-            Return Best
+            Return ClosestKey(Entries, TxPower_dBm * 100) / 100
         End Function
     End Class
+
+    Private Shared Function ClosestKey(ByVal Entries As SortedList(Of UInt16, UInt16), ByVal Value As Double) As UInt16
+        Dim Best As UInt16 = Entries.Keys(0)
+        For Each Key As UInt16 In Entries.Keys
+            If (Math.Abs(Key - Value) <= Math.Abs(Best - Value)) Then Best = Key
+        Next
+        Return Best
+    End Function
 
 End Class
 End Namespace
