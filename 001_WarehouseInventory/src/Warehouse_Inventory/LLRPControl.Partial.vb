@@ -7,18 +7,18 @@ Namespace Warehouse_Inventory
 Partial Public Class LLRPControl
 
     ''' <summary>
-    ''' §7.8: the ROSpec bound of the timed reads is the longest ReadTag (a UInt16 of ms), so it never
+    ''' The ROSpec bound of the timed reads is the longest ReadTag (a UInt16 of ms), so it never
     ''' cuts a read short; the AISpec value goes out with a Null trigger, which the reader ignores.
     ''' </summary>
     Protected Const DesiredRfidDurationTime_ms As UInt32 = 65535
     Protected Const DesiredAiDurationTime_ms As UInt32 = 0
     ''' <summary>
-    ''' §7.8: mode 0's third singulation value, which LLRP carries as TagTransitTime; a low Gen2 initial Q.
+    ''' Mode 0's third singulation value, which LLRP carries as TagTransitTime; a low Gen2 initial Q.
     ''' </summary>
     Protected Const ReaderInitialQ_Low As UInt32 = 4
 
     ''' <summary>
-    ''' What each tag report carries. §7.10: antenna, peak RSSI and seen count are read from it; the
+    ''' What each tag report carries. Antenna, peak RSSI and seen count are read from it; the
     ''' rest is left out.
     ''' </summary>
     Protected NotInheritable Class TagRptReturnData
@@ -88,7 +88,7 @@ Partial Public Class LLRPControl
 
     ''' <summary>
     ''' Reads the capabilities into mRdrCap (the transmit power table into FrequencyTable, the receive
-    ''' sensitivity table into PowerTable, raw LLRP values as keys), then the configuration (§7.3).
+    ''' sensitivity table into PowerTable, raw LLRP values as keys), then the configuration.
     ''' </summary>
     Protected Function GetReaderCapabilities() As Boolean
         Dim Caps As List(Of Parameter) = Nothing

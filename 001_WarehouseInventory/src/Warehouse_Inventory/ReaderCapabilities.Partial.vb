@@ -1,6 +1,6 @@
 Namespace Warehouse_Inventory
 ''' <summary>
-''' The lookups LLRPControl uses, written over the tables' entries in LLRP units (§7.1): the transmit
+''' The lookups LLRPControl uses, written over the tables' entries in LLRP units: the transmit
 ''' power table holds TransmitPowerValue (dBm x 100), the sensitivity table ReceiveSensitivityValue (dB
 ''' above MinimumPowerDbm). The nearest entry wins, a tie goes to the higher one; with an empty table the
 ''' index is 1 (LLRP tables start at 1) and the value is the request unchanged.

@@ -111,7 +111,7 @@ Public Class ReaderManager
 
             ' Disabled readers are still connected and configured but never start reading.
             If Reader.Enabled Then
-                ctrl.StartInventory(0) ' §7.9: no mode is given; mode 0 (ImpinjAUTOMode) reads until stopped
+                ctrl.StartInventory(0) ' No mode is given; mode 0 (ImpinjAUTOMode) reads until stopped
             End If
             ' SortedList.Add throws on a duplicate or Nothing serial number, after this control
             ' has already connected.

@@ -75,7 +75,7 @@ End Enum
 
 ''' <summary>
 ''' GET_READER_CONFIG's RequestedData (LLRP 0 All ... 11 EventsAndReports; values other than those
-''' named here pass through as numbers). §7.2: ReaderCapabilities is no LLRP value: LLRPComm sends
+''' named here pass through as numbers). ReaderCapabilities is no LLRP value: LLRPComm sends
 ''' GET_READER_CAPABILITIES(All) for it instead.
 ''' </summary>
 Public Enum GetReaderConfigRequestedData

@@ -9,7 +9,7 @@ Namespace RFID.EPCglobal.LLRP
 ''' each returns False or Nothing instead.
 ''' </summary>
 Public Class LLRPComm
-    Protected Const LLRP_PORT As Integer = 5084   ' §7.11: LLRP's port, fixed
+    Protected Const LLRP_PORT As Integer = 5084   ' LLRP's port, fixed
     Protected Const CONNECT_TIMEOUT_MS As Integer = 5000
     Protected Const RESPONSE_TIMEOUT_MS As Integer = 5000
     Protected Const CLOSE_TIMEOUT_MS As Integer = 1000

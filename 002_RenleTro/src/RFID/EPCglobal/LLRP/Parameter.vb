@@ -206,7 +206,7 @@ Public Class SET_READER_CONFIG
     Protected mResetToFactoryDefault As Boolean
 
     ''' <summary>
-    ''' §7.4: the first argument is the MessageID (LLRP 1.0.1 has only version 1); LLRPComm replaces it
+    ''' The first argument is the MessageID (LLRP 1.0.1 has only version 1); LLRPComm replaces it
     ''' with its own counter so that the response can be matched.
     ''' </summary>
     Public Sub New(ByVal MessageID As UInt32, ByVal ResetToFactoryDefault As Boolean)

@@ -272,7 +272,7 @@ End Class
 Public Class C1G2SingulationControl
     Inherits Parameter
     ''' <summary>
-    ''' §7.7: Gen2 has sessions S0-S3 in a 2-bit field, so there is no session 4. S4 is sent as S3, the
+    ''' Gen2 has sessions S0-S3 in a 2-bit field, so there is no session 4. S4 is sent as S3, the
     ''' one session left over.
     ''' </summary>
     Public Enum Session
@@ -282,7 +282,7 @@ Public Class C1G2SingulationControl
         S4 = 3
     End Enum
     ''' <summary>
-    ''' LLRP's TagPopulation is a u16 tag count estimate. §7.7: nAuto is 0, "no estimate".
+    ''' LLRP's TagPopulation is a u16 tag count estimate. NAuto is 0, "no estimate".
     ''' </summary>
     Public Enum TagPopulation
         nAuto = 0

@@ -196,7 +196,7 @@ Public Class IMPINJ_ENABLE_EXTENSIONS
     Protected mSubtype As IMPINJ_Parameters
 
     ''' <summary>
-    ''' §7.5: the argument is the Impinj message subtype (Enable_Extensions = 21).
+    ''' The argument is the Impinj message subtype (Enable_Extensions = 21).
     ''' </summary>
     Public Sub New(ByVal Subtype As IMPINJ_Parameters)
         MyBase.New(1023)
@@ -227,7 +227,7 @@ Public Enum IMPINJ_Parameters
 End Enum
 
 ''' <summary>
-''' §7.6: Mixed is no Impinj value (3 is Single_Target_With_Suppression there). It takes the next
+''' Mixed is no Impinj value (3 is Single_Target_With_Suppression there). It takes the next
 ''' number after Dual_Target, so BuildROSpec(ReaderMode) asks for serialized TIDs in modes 3 and up;
 ''' nothing puts Mixed itself on the wire.
 ''' </summary>
