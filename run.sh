@@ -16,7 +16,7 @@ if [ ! -f run/RFIDWarehouse.sqlite ]; then
 fi
 
 pids=()
-trap '[ ${#pids[@]} -eq 0 ] || { kill "${pids[@]}" 2>/dev/null; wait "${pids[@]}" 2>/dev/null; }' EXIT
+trap 'kill "${pids[@]}" 2>/dev/null; wait' EXIT
 trap 'exit 130' INT TERM
 # start NAME ARGS...: starts stubs/NAME with its output in run/NAME.log, and waits until it listens
 start() {
