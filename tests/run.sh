@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds the solution and runs the tests with Mono under Xvfb; the last line reads 'N passed, N failed'.
+# Builds the solution and runs the tests with Mono under Xvfb (its own errors shown); the last line reads 'N passed, N failed'.
 # Arguments go to the xunit console (e.g. -class WarehouseInventory.Tests.LibraryTests).
 set -u
 cd "$(dirname "$0")/.."
@@ -10,7 +10,7 @@ fi
 export MONO_IOMAP=all
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 out=$(mktemp)
-xvfb-run -a mono "$runner" tests/WarehouseInventory.Tests/bin/Debug/net48/WarehouseInventory.Tests.dll -parallel none "$@" 2>&1 | tee "$out"
+xvfb-run -a -e /dev/stderr mono "$runner" tests/WarehouseInventory.Tests/bin/Debug/net48/WarehouseInventory.Tests.dll -parallel none "$@" 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}
 sum=$(grep -E 'Total: [0-9]+' "$out" | tail -n 1)
 total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$sum"); total=${total:-0}
