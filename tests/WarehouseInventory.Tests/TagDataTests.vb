@@ -95,6 +95,7 @@ Public Class TagDataTests
         row.EPCData = "not a tag"
         Assert.Null(row.TagId)
         Assert.Null(row.EPCData)
+        Assert.Null(row.Column)
     End Sub
 
     Private Class LocationRow

@@ -88,7 +88,7 @@ Public Class CurrentTagLocation
     <Column(DbType:="varchar(65) NOT NULL", Name:="TagId"), Xml.Serialization.XmlElement("TagId")> _
     Protected Property XmlTagId() As String
         Get
-            Return mTagId.ToUri
+            Return mTagId?.ToUri
         End Get
         Set(ByVal value As String)
             mTagId = Nothing

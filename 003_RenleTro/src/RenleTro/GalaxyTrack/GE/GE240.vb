@@ -343,9 +343,8 @@ Namespace RenleTro.GalaxyTrack.GE
         Public Shared Function IsValidGen2PC(ByVal Gen2PC As UInt16) As Boolean
             Dim AFI As Integer = GetAFI(Gen2PC)
 
-            ' Only the AFI for SingleItem, 192, passes; a PC that carries any other filter value
-            ' reports False.
-            If AFI <> FilterValueToAFI(0) Then
+            ' Any AFI from &HC0 to &HC7 passes, as in the constructor: the filter value is its low bits.
+            If (AFI And &HF8) <> NonEPCTagType Then
                 Return False
             End If
 
