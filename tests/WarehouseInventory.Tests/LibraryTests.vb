@@ -477,6 +477,31 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub EthernetConnection_RaisesAShortLineThatArrivesAlone()
+        Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Try
+            Using conn As New EthernetConnection("127.0.0.1", CType(listener.LocalEndpoint, System.Net.IPEndPoint).Port)
+                Dim lines As New List(Of String), gotLine As New System.Threading.ManualResetEvent(False)
+                conn.LineDelimiter = vbCrLf
+                AddHandler conn.LineRx, Sub(s, l)
+                                            lines.Add(l)
+                                            gotLine.Set()
+                                        End Sub
+                Assert.True(conn.Connect())
+                Using peer As System.Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                    Dim ok() As Byte = System.Text.Encoding.ASCII.GetBytes("OK" & vbCrLf)
+                    peer.GetStream().Write(ok, 0, ok.Length)
+                    Assert.True(gotLine.WaitOne(5000))
+                    Assert.Equal(New String() {"OK"}, lines)
+                End Using
+            End Using
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EthernetConnection_ErrorPaths_RefusedConnectionReturnsFalse_MissingSettingsThrow()
         Dim closed As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
         closed.Start()

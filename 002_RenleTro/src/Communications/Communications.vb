@@ -77,6 +77,10 @@ Namespace Communications
         ''' disconnect.
         ''' </summary>
         Protected PartialLine As String = ""
+        ''' <summary>
+        ''' Keeps the leading bytes of a UTF-8 character split between received chunks.
+        ''' </summary>
+        Private mDecoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
 
         '
         ' Public functions
@@ -158,15 +162,15 @@ Namespace Communications
         ''' LineRx fires for "ABC" and "DE", and "F" waits.
         ''' </summary>
         Private Sub ParseLine(ByVal data() As Byte, ByVal count As Integer, ByVal delimiter As String)
-            ' An exception here, including one thrown by a LineRx handler, ends the call without
-            ' reaching the caller. Lines after the failing one in this chunk are not raised, but
-            ' PartialLine is already updated.
+            ' An exception here is logged and does not reach the caller. One thrown by a LineRx
+            ' handler is logged and the remaining lines of the chunk are still raised.
             Try
-                Dim lines As String = PartialLine & System.Text.Encoding.UTF8.GetString(data, 0, count)
+                Dim chars(mDecoder.GetCharCount(data, 0, count) - 1) As Char
+                mDecoder.GetChars(data, 0, count, chars, 0)
+                Dim lines As String = PartialLine & New String(chars)
                 If Not lines Is Nothing Then
-                    ' Combined text of four characters or fewer skips the split, and PartialLine
-                    ' is not updated in that case.
-                    If lines.Length > 4 Then
+                    ' Empty text skips the split; any other text, however short, is split.
+                    If lines.Length > 0 Then
 
                         Dim delimiters(0) As String
                         delimiters(0) = delimiter
@@ -189,7 +193,11 @@ Namespace Communications
                             End If
 
                             For Each line As String In parts
-                                OnLineRx(line)
+                                Try
+                                    OnLineRx(line)
+                                Catch ex As Exception
+                                    Log(LogLevel.Error, "LineRx handler failed, error message: {0}", ex.Message)
+                                End Try
                             Next
 
                         End If
@@ -197,6 +205,7 @@ Namespace Communications
                     End If
                 End If
             Catch ex As Exception
+                Log(LogLevel.Error, "Failed to parse received data, error message: {0}", ex.Message)
             End Try
         End Sub
 
@@ -388,8 +397,10 @@ Namespace Communications
             End If
 
             Try
-                ' A new SerialPort is built on every Connect using the current field values.
-                ' Property changes after connecting take effect only on the next Connect.
+                ' A new SerialPort is built on every Connect using the current field values, after
+                ' the previous one is closed. Property changes after connecting take effect only on
+                ' the next Connect.
+                CloseSerialPort(mComPort)
                 mComPort = New SerialPort(mComPortStr, mBaudRate, mParity, mDataBits, mStopBits)
                 mComPort.Handshake = mHandShaking
                 ' Fixed 1024-byte driver buffers, whatever the baud rate.
@@ -522,15 +533,13 @@ Namespace Communications
         Private Sub DataReceivedHandler(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs)
             Try
                 Dim bytesToRead As Integer = mComPort.BytesToRead
-                ' A single pending byte is not read here. It stays in the port buffer until a
-                ' later event finds more than one byte waiting.
-                If bytesToRead > 1 Then
+                If bytesToRead > 0 Then
 
                     Dim buffer(bytesToRead - 1) As Byte
 
                     Dim bytesRead As Integer = mComPort.Read(buffer, 0, bytesToRead)
 
-                    OnDataRx(buffer, bytesToRead)
+                    OnDataRx(buffer, bytesRead)
 
                 End If
 

@@ -69,6 +69,8 @@ Public Class EthernetConnection
         If _port = 0 Then Throw New Exceptions.InvalidConnectionProperty("Port")
 
         Try
+            ' A reconnect closes the previous socket first.
+            If conn IsNot Nothing Then conn.Close()
             conn = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             conn.SendBufferSize = ReceiveState.MaxBufferSize
             conn.ReceiveBufferSize = ReceiveState.MaxBufferSize
@@ -84,6 +86,7 @@ Public Class EthernetConnection
             End If
         Catch ex As SocketException
             Logger.Log(Logger.LogLevel.Warning, "Error connecting to device: {0}", ex.Message)
+            conn.Close()
             Return False
         Catch ex As Exception
             Logger.Log(Logger.LogLevel.Warning, "Error connecting to device: {0}", ex.Message)
