@@ -29,6 +29,13 @@ Public Class DatabaseTests
             CloseDatabase()
         End Sub
 
+        ''' <summary>The lock the manager's commands hold while they run.</summary>
+        Public ReadOnly Property CommandLock As Object
+            Get
+                Return mLockObject
+            End Get
+        End Property
+
         Public Function Run(ByVal Sql As String, ByVal ParamArray Params() As SqlParameter) As Integer
             Dim Cmd As SqlCommand = mSqlConnection.CreateCommand()
             Cmd.Parameters.AddRange(Params)
@@ -138,6 +145,36 @@ Public Class DatabaseTests
             Assert.Equal(1, Db.ExecuteCountQuery("SELECT COUNT(*) FROM Readers WHERE SerialNumber LIKE '105-%'"))
             Assert.Equal(-5, Db.ExecuteCountQuery("SELECT ReaderName FROM Readers WHERE SerialNumber = 'none'"))
             Assert.Equal(1, Db.ExecuteNonQuery("UPDATE Readers SET ReaderName = 'Yard 2' WHERE SerialNumber = '105-00-00-0001'"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SqlConnectionManagerExecuteQueryWaitsForACommandInProgress()
+        Using Db As New TestDb()
+            Dim Query As Threading.Tasks.Task(Of String)
+            SyncLock Db.CommandLock   ' as ExecuteNonQuery holds it, e.g. through its deadlock back-off
+                Query = Threading.Tasks.Task.Run(Function()
+                                                     Using Reader As SqlDataReader = Db.ExecuteQuery("SELECT 'done'")
+                                                         Reader.Read()
+                                                         Return Reader.GetString(0)
+                                                     End Using
+                                                 End Function)
+                Assert.False(Query.Wait(500))
+            End SyncLock
+            Assert.Equal("done", Query.Result)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DataMiscCopyTableCopiesRowsWithNullableTextColumns()
+        Using Db As New TestDb()
+            Db.AddReader("107-00-00-0001", "Gate", Nothing, Nothing, True)
+            Db.ExecuteNonQuery("CREATE TABLE ReaderCopy (SerialNumber nvarchar(14) NOT NULL, ReaderName nvarchar(50) NULL, IPAddress nvarchar(15) NULL)")
+            Using Source As New SqlConnection(ConnectionString), Destination As New SqlConnection(ConnectionString)
+                Assert.True(RenleTro.Data.Misc.CopyTable(Source, "SELECT SerialNumber, ReaderName, IPAddress FROM Readers WHERE SerialNumber = '107-00-00-0001'", Destination, "ReaderCopy"))
+            End Using
+            Assert.Equal("Gate", Db.ExecuteSingleItemQuery("SELECT ReaderName FROM ReaderCopy WHERE SerialNumber = '107-00-00-0001'"))
+            Assert.Equal(DBNull.Value, Db.ExecuteSingleItemQuery("SELECT IPAddress FROM ReaderCopy WHERE SerialNumber = '107-00-00-0001'"))
         End Using
     End Sub
 

@@ -200,6 +200,7 @@ Public Class LibraryScreensTests
             End Using
             Assert.Equal({"Dock 1=4", "Dock '2'=2"}, rows)
             Assert.Equal(1, db.ExecuteCountQuery("SELECT COUNT(*) FROM readers WHERE name = " & ODBCConnectionManager.AsValueString("Dock '2'", 40, False)))
+            Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO readers VALUES (" & ODBCConnectionManager.AsValueString("'"c, False) & ", 1)"))
 
             Assert.Equal(0, db.ExecuteNonQuery("INSERT INTO no_such_table VALUES (1)"))
             Dim logged As String = System.IO.File.ReadAllText(log.CurrentLogFileName)
@@ -243,6 +244,17 @@ Public Class LibraryScreensTests
         Assert.Equal("none", OleStore.GetStringValue(DBNull.Value, "none"))
         Assert.Equal(2, OleStore.GetIntegerValue(2.5, -1))   ' CInt rounds half to even
         Assert.Equal(-1, OleStore.GetIntegerValue(DBNull.Value, -1))
+    End Sub
+
+    <Fact>
+    Public Sub OleConnectionManager_WritesADoubleWithAPointUnderACommaCulture()
+        Dim saved As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("25.5", OleStore.AsValueString(25.5))
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
     End Sub
 #End Region
 

@@ -343,6 +343,17 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub SqlConnectionManager_AsValueString_WritesADoubleWithAPointUnderACommaCulture()
+        Dim saved As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("25.5", SqlConnectionManager.AsValueString(25.5))
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SqlConnectionManager_AsSqlParameter_TruncatesAndMapsNullMarkersToDBNull()
         Dim p As System.Data.SqlClient.SqlParameter = SqlConnectionManager.AsSqlParameter("@Name", "abcdef", 4, False)
         Assert.Equal("@Name", p.ParameterName)

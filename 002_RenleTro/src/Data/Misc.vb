@@ -54,11 +54,11 @@ Namespace Data
                     ' This placeholder is replaced by the row value before every insert.
                     columnSearchParam.Value = columnParam
 
-                    If TypeOf row.Item("ColumnSize") Is DateTime Then
+                    If row.Item("DataType") Is GetType(DateTime) Then
                         columnSearchParam.DbType = DbType.DateTime
                     End If
 
-                    If String.Compare(CStr(row.Item("AllowDBNull")), "True", True) = 0 Then
+                    If String.Compare(CStr(row.Item("AllowDBNull")), "True", True) = 0 AndAlso row.Item("DataType") Is GetType(DateTime) Then
                         columnSearchParam.DbType = DbType.Date
                     End If
 

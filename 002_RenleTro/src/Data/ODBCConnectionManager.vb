@@ -261,10 +261,10 @@ Namespace Data
         Public Shared Function AsValueString(CharVal As Char, AllowNulls As Boolean) As String
             AsValueString = vbNullString
 
-            ' Chr(0) is the only char treated as no value. Any other char is wrapped in quotes as
-            ' it is.
+            ' Chr(0) is the only char treated as no value. Any other char is wrapped in quotes, an
+            ' apostrophe doubled.
             If CharVal <> Chr(0) Then
-                AsValueString = Chr(39) & CStr(CharVal) & Chr(39)
+                AsValueString = Chr(39) & CStr(CharVal).Replace(Chr(39), Chr(39) & Chr(39)) & Chr(39)
             ElseIf AllowNulls Then
                 AsValueString = "null"
             Else
@@ -406,7 +406,7 @@ Namespace Data
 
             Else
                 ' log this just in case it doesn't get trapped on the upper level
-                Log(LogLevel.Error, "Unknown Exception by {1}: {0}", System.Threading.Thread.CurrentThread.ManagedThreadId(), Ex.ToString())
+                Log(LogLevel.Error, "Unknown Exception by {0}: {1}", System.Threading.Thread.CurrentThread.ManagedThreadId(), Ex.ToString())
 
             End If
         End Sub

@@ -39,7 +39,9 @@ Public MustInherit Class OleConnectionManager
         End If
         'Open the new connection
         Try
-            mOleConnection = New OleDb.OleDbConnection(ConnectionString)
+            Dim Builder As New OleDb.OleDbConnectionStringBuilder(ConnectionString)
+            Builder("Connect Timeout") = ConnnectionTimeout
+            mOleConnection = New OleDb.OleDbConnection(Builder.ConnectionString)
             mOleConnection.Open()
         Catch ex As Exception
             ' Open errors are logged and not rethrown; callers must check IsOpen.
@@ -304,9 +306,8 @@ Public MustInherit Class OleConnectionManager
     ''' <param name="DblVal">The value to convert.</param>
     ''' <returns>The converted value.</returns>
     Public Shared Function AsValueString(ByVal DblVal As Double) As String
-        ' The default ToString follows the current thread culture, so the decimal separator can
-        ' differ between machines.
-        Return DblVal.ToString
+        ' Written with the invariant culture, so the decimal separator is always a point.
+        Return DblVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>

@@ -77,8 +77,10 @@ Public MustInherit Class SqlCeConnectionManager
                 Try
                     nRetryCount = nRetryCount + 1
                     SqlCmd = mSqlConnection.CreateCommand
-                    SqlCmd.CommandText = CmdText
-                    nRowCount = SqlCmd.ExecuteNonQuery
+                    Using SqlCmd
+                        SqlCmd.CommandText = CmdText
+                        nRowCount = SqlCmd.ExecuteNonQuery
+                    End Using
 
                 Catch ex As SqlCeException
                     Dim sqlx As SqlCeException
@@ -172,22 +174,24 @@ Public MustInherit Class SqlCeConnectionManager
             Try
                 Dim SqlCmd As SqlCeCommand
                 SqlCmd = mSqlConnection.CreateCommand
-                SqlCmd.CommandText = CmdText
+                Using SqlCmd
+                    SqlCmd.CommandText = CmdText
 
-                Using DataReader As SqlCeDataReader = SqlCmd.ExecuteReader
-                    Try
-                        If (DataReader.Read) Then
-                            Try
-                                Result = DataReader.GetValue(0)
+                    Using DataReader As SqlCeDataReader = SqlCmd.ExecuteReader
+                        Try
+                            If (DataReader.Read) Then
+                                Try
+                                    Result = DataReader.GetValue(0)
 
-                            Catch ex As Exception
-                                Result = Nothing
-                                LogException(ex, CmdText)
-                            End Try
-                        End If
-                    Catch ex As Exception
-                        LogException(ex, CmdText)
-                    End Try
+                                Catch ex As Exception
+                                    Result = Nothing
+                                    LogException(ex, CmdText)
+                                End Try
+                            End If
+                        Catch ex As Exception
+                            LogException(ex, CmdText)
+                        End Try
+                    End Using
                 End Using
             Catch ex As Exception
                 LogException(ex, CmdText)
@@ -280,9 +284,8 @@ Public MustInherit Class SqlCeConnectionManager
     End Function
 
     Public Shared Function AsValueString(ByVal DblVal As Double) As String
-        ' ToString uses the current culture, so the decimal separator follows the thread's
-        ' culture.
-        Return DblVal.ToString
+        ' Written with the invariant culture, so the decimal separator is always a point.
+        Return DblVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Public Shared Function AsValueString(ByVal LongVal As Long) As String

@@ -58,10 +58,12 @@ Namespace Data
 		''' </summary>
 		Public Function ExecuteQuery(ByVal CmdText As String) As SqlDataReader
 
-			With mSqlConnection.CreateCommand
-				.CommandText = CmdText
-				Return .ExecuteReader
-			End With
+			SyncLock mLockObject
+				With mSqlConnection.CreateCommand
+					.CommandText = CmdText
+					Return .ExecuteReader
+				End With
+			End SyncLock
 
 		End Function
 
@@ -323,7 +325,7 @@ Namespace Data
 			Return IntVal.ToString
 		End Function
 		Public Shared Function AsValueString(ByVal DblVal As Double) As String
-			Return DblVal.ToString
+			Return DblVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
 		End Function
 		Public Shared Function AsValueString(ByVal LongVal As Long) As String
 			Return LongVal.ToString
