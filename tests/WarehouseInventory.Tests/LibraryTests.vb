@@ -343,6 +343,17 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub SqlConnectionManager_AsValueString_WritesADoubleWithAPointUnderACommaCulture()
+        Dim saved As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("25.5", SqlConnectionManager.AsValueString(25.5))
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SqlConnectionManager_AsSqlParameter_TruncatesAndMapsNullMarkersToDBNull()
         Dim p As System.Data.SqlClient.SqlParameter = SqlConnectionManager.AsSqlParameter("@Name", "abcdef", 4, False)
         Assert.Equal("@Name", p.ParameterName)
@@ -469,6 +480,31 @@ Public Class LibraryTests
                     conn.Disconnect()
                     Assert.False(conn.IsConnected)
                     Assert.Equal(0, stream.Read(buf, 0, buf.Length))   ' the peer sees the close
+                End Using
+            End Using
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EthernetConnection_RaisesAShortLineThatArrivesAlone()
+        Dim listener As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Try
+            Using conn As New EthernetConnection("127.0.0.1", CType(listener.LocalEndpoint, System.Net.IPEndPoint).Port)
+                Dim lines As New List(Of String), gotLine As New System.Threading.ManualResetEvent(False)
+                conn.LineDelimiter = vbCrLf
+                AddHandler conn.LineRx, Sub(s, l)
+                                            lines.Add(l)
+                                            gotLine.Set()
+                                        End Sub
+                Assert.True(conn.Connect())
+                Using peer As System.Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                    Dim ok() As Byte = System.Text.Encoding.ASCII.GetBytes("OK" & vbCrLf)
+                    peer.GetStream().Write(ok, 0, ok.Length)
+                    Assert.True(gotLine.WaitOne(5000))
+                    Assert.Equal(New String() {"OK"}, lines)
                 End Using
             End Using
         Finally
