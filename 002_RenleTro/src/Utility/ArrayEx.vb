@@ -158,7 +158,7 @@ Namespace Utility
             If SrcArray Is Nothing Then Return                                  'If SrcArray is nothing, return.
             ' An empty source leaves DstArray exactly as passed, even if it is Nothing.
             If SrcArray.Length = 0 Then Return                                  'If SrcArray contains no bytes then there is no need to copy.
-            If DstArray Is Nothing Then ReDim DstArray(0 To 0)                  'If DstArray is nothing, initialize it to one byte.
+            If DstArray Is Nothing Then DstArray = New T() {}                   'If DstArray is nothing, initialize it to an empty array.
             Dim SrcArrayCopyIndex As Integer = DstArray.Length                     'Caclulat the index to copy SrcArray to.
 
             ' ReDim Preserve allocates a larger array and keeps the old elements. The new array
@@ -172,7 +172,7 @@ Namespace Utility
         ''' </summary>
         Public Overloads Shared Sub AppendAndReverse(Of T)(ByVal SrcArray() As T, ByRef DstArray() As T)
             If SrcArray Is Nothing Then Return                                  'If SrcArray is nothing, return.
-            If DstArray Is Nothing Then ReDim DstArray(0 To 0)                  'If DstArray is nothing, initialize it to one byte.
+            If DstArray Is Nothing Then DstArray = New T() {}                   'If DstArray is nothing, initialize it to an empty array.
             Dim SrcArrayCopyIndex As Integer = DstArray.Length                     'Caclulat the index to copy SrcArray to.
             ReDim Preserve DstArray(0 To DstArray.Length + SrcArray.Length - 1) 'Redimension the array
             CopyAndReverse(SrcArray, 0, DstArray, SrcArrayCopyIndex, SrcArray.Length)   'Copy to DstArray
@@ -186,7 +186,7 @@ Namespace Utility
             ' Only a Nothing reference is left out. A value-type T is never Nothing here, so its
             ' default value is always kept as the first element.
             If Value1 IsNot Nothing Then Data1 = New T(0) {Value1}
-            If Data2 Is Nothing Then Return New T(0) {Value1}
+            If Data2 Is Nothing Then Return Data1
             Return JoinArrays(Data1, Data1.Length, Data2, Data2.Length)
         End Function
 
