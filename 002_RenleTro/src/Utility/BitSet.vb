@@ -114,11 +114,10 @@ Namespace Utility
         'NOTE: This is an LOGICAL Left Shift
         Sub LeftShift(ShiftBits As Integer)
             If ShiftBits > 0 Then
-                Dim ByteShift As Integer = ShiftBits \ 8
+                Dim ByteShift As Integer = Math.Min(ShiftBits \ 8, BitData.Length)   ' a shift past the storage clears it all
                 If ByteShift > 0 Then
                     ' Copies run from the top down, so each source byte is read before it is
-                    ' overwritten. Bits pushed past the last byte are dropped and Size does not
-                    ' change.
+                    ' overwritten. Bits pushed past Size are dropped and Size does not change.
                     For i = BitData.Length - 1 To ByteShift Step -1
                         BitData(i) = BitData(i - ByteShift)
                     Next
@@ -137,6 +136,11 @@ Namespace Utility
                         If i > 0 Then BitData(i) = BitData(i) Or (BitData(i - 1) >> ((8 - ShiftBits) And 7))
                     Next
                 End If
+
+                ' Bits shifted into the padding above TotalBits are cleared, as Flip does.
+                Dim BitMask = CByte(&H1 << (TotalBits Mod 8 And 7))
+                If BitMask = 1 Then BitMask = &HFF Else BitMask -= 1
+                BitData(BitData.Length - 1) = BitData(BitData.Length - 1) And BitMask
             ElseIf ShiftBits < 0 Then
                 RightShift(-ShiftBits)
             End If
@@ -144,7 +148,7 @@ Namespace Utility
         'NOTE: This is an LOGICAL Right Shift
         Sub RightShift(ShiftBits As Integer)
             If ShiftBits > 0 Then
-                Dim ByteShift As Integer = ShiftBits \ 8
+                Dim ByteShift As Integer = Math.Min(ShiftBits \ 8, BitData.Length)   ' a shift past the storage clears it all
                 If ByteShift > 0 Then
                     ' Copies run from the bottom up, so each source byte is read before it is
                     ' overwritten.
@@ -262,7 +266,7 @@ Namespace Utility
             SetBits(CULng(Data), LastBit, FirstBit)
         End Sub
         Sub SetBits(Data As Integer, LastBit As Integer, FirstBit As Integer)
-            SetBits(CULng(Data), LastBit, FirstBit)
+            SetBits(CULng(Data And &HFFFFFFFFL), LastBit, FirstBit)   ' the 32 bits as they are, so a negative value is no overflow
         End Sub
         Sub SetBits(Data As UInteger, LastBit As Integer, FirstBit As Integer)
             SetBits(CULng(Data), LastBit, FirstBit)
