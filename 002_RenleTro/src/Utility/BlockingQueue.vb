@@ -116,28 +116,38 @@ Public Class BlockingQueue(Of T)
 
     Public Sub Enqueue(ByVal Item As T, ByVal millisecondsTimeout As Integer)
 
-        ' Wait for event
-        While (mCount = mSize)
+        Do
+            ' Wait for event
+            While (mCount = mSize)
 
-            ' Wait until we can put something in the queue
-            If (Not WaitOnManualResetEvent(mWaitEnqueue, millisecondsTimeout)) Then
-                Throw New TimeoutException
-            End If
+                ' Wait until we can put something in the queue
+                If (Not WaitOnManualResetEvent(mWaitEnqueue, millisecondsTimeout)) Then
+                    Throw New TimeoutException
+                End If
 
-        End While
+            End While
 
-        ' Place the item on the Q
-        PutObject(Item)
+            ' Place the item on the Q, checking again under the lock, as another producer may
+            ' have taken the free slot since the check above (then wait again).
+            SyncLock (mSyncRoot)
+                If (mCount < mSize) Then
+                    PutObject(Item)
+                    Return
+                End If
+            End SyncLock
+        Loop
 
     End Sub
 
     ' Non-Blocking Enqueue
     Public Overridable Function TryEnqueue(ByVal Item As T) As Boolean
 
-        If (mCount < mSize) Then
-            PutObject(Item)
-            Return True
-        End If
+        SyncLock (mSyncRoot)
+            If (mCount < mSize) Then
+                PutObject(Item)
+                Return True
+            End If
+        End SyncLock
 
         Return False
 
@@ -145,19 +155,25 @@ Public Class BlockingQueue(Of T)
 
     Public Overridable Function TryEnqueue(ByVal item As T, ByVal millisecondsTimeout As Integer) As Boolean
 
-        ' Wait for event
-        While (mCount >= mSize)
+        Do
+            ' Wait for event
+            While (mCount >= mSize)
 
-            ' Wait until we can put something in the queue
-            If (Not WaitOnManualResetEvent(mWaitEnqueue, millisecondsTimeout)) Then
-                Return False
-            End If
+                ' Wait until we can put something in the queue
+                If (Not WaitOnManualResetEvent(mWaitEnqueue, millisecondsTimeout)) Then
+                    Return False
+                End If
 
-        End While
+            End While
 
-        ' Place the item on the Q
-        PutObject(item)
-        Return True
+            ' Place the item on the Q, checking again under the lock (see Enqueue)
+            SyncLock (mSyncRoot)
+                If (mCount < mSize) Then
+                    PutObject(item)
+                    Return True
+                End If
+            End SyncLock
+        Loop
 
     End Function
 
@@ -168,49 +184,62 @@ Public Class BlockingQueue(Of T)
 
     Public Function Dequeue(ByVal millisecondsTimeout As Integer) As T
 
-        ' Wait for event
-        While (mCount = 0)
+        Do
+            ' Wait for event
+            While (mCount = 0)
 
-            ' Wait until something enters the array
-            If (Not WaitOnManualResetEvent(mWaitDequeue, millisecondsTimeout)) Then
-                Throw New TimeoutException
-            End If
+                ' Wait until something enters the array
+                If (Not WaitOnManualResetEvent(mWaitDequeue, millisecondsTimeout)) Then
+                    Throw New TimeoutException
+                End If
 
-        End While
+            End While
 
-        ' Return the item from the queue
-        Return GetObject()
+            ' Return the item from the queue, checking again under the lock, as another consumer
+            ' may have taken the item since the check above (then wait again).
+            SyncLock (mSyncRoot)
+                If (mCount > 0) Then Return GetObject()
+            End SyncLock
+        Loop
 
     End Function
 
     ' Non-Blocking Dequeue
     Public Function TryDequeue(ByRef Item As T) As Boolean
-        If (mCount > 0) Then
-            Item = GetObject()
-            Return True
-        Else
-            ' On failure the item is set to the default value of T.
-            Item = Nothing
-            Return False
-        End If
+        SyncLock (mSyncRoot)
+            If (mCount > 0) Then
+                Item = GetObject()
+                Return True
+            Else
+                ' On failure the item is set to the default value of T.
+                Item = Nothing
+                Return False
+            End If
+        End SyncLock
     End Function
 
     Public Function TryDequeue(ByRef item As T, ByVal millisecondsTimeout As Integer) As Boolean
 
-        ' Wait for event
-        While (mCount = 0)
+        Do
+            ' Wait for event
+            While (mCount = 0)
 
-            ' Wait until something enters the array
-            If (Not WaitOnManualResetEvent(mWaitDequeue, millisecondsTimeout)) Then
-                item = Nothing
-                Return False
-            End If
+                ' Wait until something enters the array
+                If (Not WaitOnManualResetEvent(mWaitDequeue, millisecondsTimeout)) Then
+                    item = Nothing
+                    Return False
+                End If
 
-        End While
+            End While
 
-        ' Return the item from the queue
-        Item = GetObject()
-        Return True
+            ' Return the item from the queue, checking again under the lock (see Dequeue)
+            SyncLock (mSyncRoot)
+                If (mCount > 0) Then
+                    Item = GetObject()
+                    Return True
+                End If
+            End SyncLock
+        Loop
 
     End Function
 
