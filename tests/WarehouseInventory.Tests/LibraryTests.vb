@@ -176,6 +176,96 @@ Public Class LibraryTests
         q.Enqueue(8)
         Assert.IsType(Of TimeoutException)(CallWithin(1000, Sub() q.Enqueue(9, 100)))
     End Sub
+
+    ''' <summary>A queue whose put/get hook, while Hold is set, keeps the queue's lock until Release is set.</summary>
+    Private Class HoldingQueue
+        Inherits BlockingQueue(Of Integer)
+        Public ReadOnly Holding As New System.Threading.ManualResetEvent(False)
+        Public ReadOnly Release As New System.Threading.ManualResetEvent(False)
+        Public Hold As Boolean
+
+        Public Sub New()
+            MyBase.New(2)
+        End Sub
+
+        Protected Overrides Sub OnPutObject(ByVal Item As Integer)
+            OnGetObject(Item)
+        End Sub
+
+        Protected Overrides Sub OnGetObject(ByVal Item As Integer)
+            If Not Hold Then Return
+            Hold = False
+            Holding.Set()
+            Release.WaitOne()
+        End Sub
+
+        ''' <summary>Starts every call on its own thread while another thread holds the lock
+        ''' right after freeing the last slot (or queueing the one item), then lets them race.</summary>
+        Public Function Race(ByVal holder As Action, ByVal ParamArray calls() As Func(Of String)) As String()
+            Hold = True
+            Dim h As New System.Threading.Thread(Sub() holder())
+            h.Start()
+            Assert.True(Holding.WaitOne(5000))
+            Dim results(calls.Length - 1) As String
+            Dim threads As New List(Of System.Threading.Thread)
+            For i As Integer = 0 To calls.Length - 1
+                Dim n As Integer = i
+                threads.Add(New System.Threading.Thread(Sub()
+                                                            Try
+                                                                results(n) = calls(n)()
+                                                            Catch ex As TimeoutException
+                                                                results(n) = "timeout"
+                                                            End Try
+                                                        End Sub))
+                threads.Last().Start()
+            Next
+            System.Threading.Thread.Sleep(300)   ' each call is past its unlocked check by now
+            Release.Set()
+            h.Join()
+            For Each t As System.Threading.Thread In threads
+                Assert.True(t.Join(5000))
+            Next
+            Return results
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub BlockingQueue_ThreadsRacingForTheOneFreeSlotOrTheOneItem_OnlyOneGetsIt()
+        Dim q As New HoldingQueue()
+        q.Enqueue(1)
+        q.Enqueue(2)
+        Dim puts() As String = q.Race(Sub() q.Dequeue(),
+                                      Function() q.TryEnqueue(10).ToString(),
+                                      Function() q.TryEnqueue(11).ToString(),
+                                      Function() q.TryEnqueue(12, 300).ToString(),
+                                      Function()
+                                          q.Enqueue(13, 300)
+                                          Return "True"
+                                      End Function)
+        Assert.Equal(1, puts.Count(Function(r) r = "True"))
+        Assert.Equal(2, q.Count)
+        Dim winner As Integer = 10 + Array.IndexOf(puts, "True")
+        Assert.Equal(New Integer() {2, winner}, New Integer() {q.Dequeue(0), q.Dequeue(0)})
+
+        Dim q2 As New HoldingQueue()
+        Dim gets() As String = q2.Race(Sub() q2.Enqueue(7),
+                                       Function()
+                                           Dim item As Integer
+                                           Return If(q2.TryDequeue(item), item.ToString(), "False")
+                                       End Function,
+                                       Function()
+                                           Dim item As Integer
+                                           Return If(q2.TryDequeue(item), item.ToString(), "False")
+                                       End Function,
+                                       Function()
+                                           Dim item As Integer
+                                           Return If(q2.TryDequeue(item, 300), item.ToString(), "False")
+                                       End Function,
+                                       Function() q2.Dequeue(300).ToString())
+        Assert.Equal(1, gets.Count(Function(r) r = "7"))
+        Assert.True(gets.All(Function(r) r = "7" OrElse r = "False" OrElse r = "timeout"), String.Join(",", gets))
+        Assert.Equal(0, q2.Count)
+    End Sub
 #End Region
 
 #Region "ByteWriter / ByteReader, ArrayEx, BitSet, XmlHelper"
@@ -241,6 +331,18 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub ArrayEx_AppendAndAppendAndReverse_OntoNothing_GiveJustTheSource()
+        Dim dst() As Byte = Nothing
+        ArrayEx.Append(New Byte() {1, 2}, dst)
+        Assert.Equal(New Byte() {1, 2}, dst)
+        ArrayEx.Append(New Byte() {3}, dst)
+        Assert.Equal(New Byte() {1, 2, 3}, dst)
+        Dim rev() As Byte = Nothing
+        ArrayEx.AppendAndReverse(New Byte() {1, 2, 3}, rev)
+        Assert.Equal(New Byte() {3, 2, 1}, rev)
+    End Sub
+
+    <Fact>
     Public Sub BitSet_SetsTestsShiftsAndFlipsBits()
         Dim b As New BitSet(12)
         b.SetBits(5, 6, 4)
@@ -250,7 +352,7 @@ Public Class LibraryTests
         Assert.Equal(0, b.Test(5))
         Assert.Equal("0500", (b << 4).GetHexString())
         Assert.Equal("0014", (b >> 2).GetHexString())
-        Assert.Equal("a000", (b << 9).GetHexString())
+        Assert.Equal("0000", (b << 9).GetHexString())   ' both set bits pass the 12 bits
         b.Flip()
         Assert.Equal("0faf", b.GetHexString())
         Assert.Equal(10, b.Count)
@@ -258,6 +360,20 @@ Public Class LibraryTests
         b.Reset(11)
         Assert.True(b.Equals(New BitSet("7ff")))
         Assert.Equal(&HABCUL, New BitSet("abc").GetBits(11, 0))
+    End Sub
+
+    <Fact>
+    Public Sub BitSet_ShiftsPastTheStorageClearIt_BitsPastTheSizeAreDropped_AndANegativeIntegerSetsBits()
+        Dim full As New BitSet("ffff")
+        Assert.Equal("0000", (full << 24).GetHexString())
+        Assert.Equal("0000", (full >> 24).GetHexString())
+        Dim b As New BitSet("fff")   ' 12 bits
+        Assert.Equal("0ff0", (b << 4).GetHexString())
+        Assert.Equal(8, (b << 4).Count)
+        Assert.Equal("00ff", (b << 4 >> 4).GetHexString())
+        Dim m As New BitSet(12)
+        m.SetBits(-1, 7, 0)
+        Assert.Equal("00ff", m.GetHexString())
     End Sub
 
     <Fact>
