@@ -205,9 +205,11 @@ Namespace Windows.Forms
          Public Overrides Function CheckValid(ctrl As Control) As Boolean
             If String.IsNullOrEmpty(ctrl.Text) Then Return AllowBlank
             Dim txt As String = ctrl.Text
-            ' The pattern match gates the CUInt conversion below.
+            ' The pattern match gates the conversion below, and digits past the UInt32 range are
+            ' invalid rather than an overflow.
             If Not Regex.IsMatch(txt, StringTable.ReadString(6863)) Then Return False
-            Dim value As UInt32 = CUInt(txt)
+            Dim value As UInt32
+            If Not UInt32.TryParse(txt, value) Then Return False
             If MinValue <= value AndAlso value <= MaxValue Then Return True
             If AlwaysAllowZero AndAlso value = 0 Then Return True
             Return False
@@ -241,9 +243,11 @@ Namespace Windows.Forms
          Public Overrides Function CheckValid(ctrl As Control) As Boolean
             If String.IsNullOrEmpty(ctrl.Text) Then Return AllowBlank
             Dim txt As String = ctrl.Text
-            ' The pattern match gates the CLng conversion below.
+            ' The pattern match gates the conversion below, and digits past the Int64 range are
+            ' invalid rather than an overflow.
             If Not Regex.IsMatch(txt, StringTable.ReadString(6863)) Then Return False
-            Dim value As Int64 = CLng(txt)
+            Dim value As Int64
+            If Not Int64.TryParse(txt, value) Then Return False
             If MinValue <= value AndAlso value <= MaxValue Then Return True
             If AlwaysAllowZero AndAlso value = 0 Then Return True
             Return False
@@ -277,9 +281,11 @@ Namespace Windows.Forms
          Public Overrides Function CheckValid(ctrl As Control) As Boolean
             If String.IsNullOrEmpty(ctrl.Text) Then Return AllowBlank
             Dim txt As String = ctrl.Text
-            ' The pattern match gates the CULng conversion below.
+            ' The pattern match gates the conversion below, and digits past the UInt64 range are
+            ' invalid rather than an overflow.
             If Not Regex.IsMatch(txt, StringTable.ReadString(6863)) Then Return False
-            Dim value As UInt64 = CULng(txt)
+            Dim value As UInt64
+            If Not UInt64.TryParse(txt, value) Then Return False
             If MinValue <= value AndAlso value <= MaxValue Then Return True
             If AlwaysAllowZero AndAlso value = 0 Then Return True
             Return False
