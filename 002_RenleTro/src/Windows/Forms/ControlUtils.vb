@@ -87,7 +87,9 @@ Public Module ControlUtils
 			' Each column is cloned because a column can belong to only one grid. Rows and data
 			' are not copied.
 			dstDgv.Columns.AddRange((From c In srcDgv.Columns.OfType(Of DataGridViewColumn)() Select TryCast(c.Clone(), DataGridViewColumn)).ToArray())
-			dstDgv.CurrentCell = srcDgv.CurrentCell
+			' A grid refuses another grid's cell, and the rows are not copied, so the copy starts
+			' without a current cell.
+			dstDgv.CurrentCell = Nothing
 			dstDgv.ReadOnly = srcDgv.ReadOnly
 			dstDgv.RowHeadersWidth = srcDgv.RowHeadersWidth
 			dstDgv.SelectionMode = srcDgv.SelectionMode
@@ -98,9 +100,9 @@ Public Module ControlUtils
 			dstDgv.ColumnHeadersHeightSizeMode = srcDgv.ColumnHeadersHeightSizeMode
 			dstDgv.VirtualMode = srcDgv.VirtualMode
 			retval = dstDgv
-			' A grid always has its child controls cloned, whatever the caller passed, and the
-			' forced value is passed on to every nested call.
-			cloneChildren = True
+			' A grid's child controls are its own scroll bars (and editing control), which the new
+			' grid makes itself, so they are never cloned, whatever the caller passed.
+			cloneChildren = False
 		ElseIf (className = GetType(GroupBox).Name.ToLower()) Then
 			' GroupBox
 			Dim dstGb As New GroupBox()
