@@ -170,7 +170,7 @@ Namespace Logger
 
             Catch E As Exception
 
-                Return True
+                Return False
 
             End Try
 
@@ -242,7 +242,7 @@ Namespace Logger
 
             Catch E As Exception
 
-                Return True
+                Return False
 
             End Try
 
@@ -253,7 +253,8 @@ Namespace Logger
         ''' </summary>
         Protected Sub PurgeOldLogs()
 
-            If Not mAutoPurgeLogFileDirectory Then
+            ' Without a directory (it could not be created) there is nothing to purge.
+            If Not mAutoPurgeLogFileDirectory OrElse mLogFileDir Is Nothing Then
                 Return
             End If
 
@@ -271,13 +272,16 @@ Namespace Logger
                     ' Age is judged by file creation time, not by the date in the name. The cutoff
                     ' is exactly seven days before now, to the second.
                     If FileInfo.CreationTime < DateTime.Now.AddDays(-7) Then
-                        FileInfo.Delete()
+                        Try
+                            FileInfo.Delete()
+                        Catch E As Exception
+                            ' A locked or read-only file stays until the next day's purge.
+                        End Try
                     End If
 
                 Next
 
-                ' The date is recorded only after the whole loop. If a delete throws, it is not
-                ' recorded, and the next call scans again.
+                ' The date is recorded after the whole loop, also when a file could not be deleted.
                 Me.mLogFileLastPurgeDate = DateTime.Now.Date
 
             End If

@@ -122,7 +122,8 @@ Namespace Logger
 
             Catch E As Exception
 
-                Return True
+                ' Not logged, so LogTheMessage tries the alternate logger.
+                Return False
 
             End Try
 
