@@ -42,10 +42,10 @@ Public Class ServiceMonitor
 			Return mServiceName
 		End Get
 		Set(ByVal value As String)
-			If value <> mServiceName Then
-				mThreadTrigger.Set()
-			End If
+			Dim Changed As Boolean = (value <> mServiceName)
+			' The name is stored before the trigger is set, so the thread reopens with the new name.
 			mServiceName = value
+			If Changed Then mThreadTrigger.Set()
 		End Set
 	End Property
 
@@ -74,8 +74,16 @@ Public Class ServiceMonitor
 					If mController Is Nothing Then
 						InitControl()
 					Else
-						mController.Refresh()
-						SetStatus(mController.Status)
+						Try
+							mController.Refresh()
+							SetStatus(mController.Status)
+						Catch ex As Exception
+							' The service was deleted or cannot be reached: mark it as InitControl
+							' does, and reopen it at the next interval.
+							ShutdownControl()
+							mController = Nothing
+							SetStatus(CType(Int32.MinValue, ServiceControllerStatus))
+						End Try
 					End If
 			End Select
 		Loop
