@@ -307,8 +307,10 @@ Public MustInherit Class ThreadManager
     End Sub
 
     Private Sub SignalShutdown()
-        If mShutdownEvent IsNot Nothing Then
-            mShutdownEvent.Set()    'Does not terminate the thread itself.
+        ' Read once: ThreadProc may clear the field between the check and the Set.
+        Dim ShutdownEvt As System.Threading.ManualResetEvent = mShutdownEvent
+        If ShutdownEvt IsNot Nothing Then
+            ShutdownEvt.Set()    'Does not terminate the thread itself.
             ' Runs on the thread that called Shutdown(), not on the managed thread, so overrides
             ' must not assume they run inside ThreadMain().
             OnShutdownEventSet()
