@@ -23,13 +23,13 @@ Public Class OnScreenKeyboard
   Protected Overrides ReadOnly Property CreateParams As System.Windows.Forms.CreateParams
     Get
       Dim oCP As CreateParams = MyBase.CreateParams
-      ' Uses +=, so the base style must not already contain WS_DISABLED.
-      oCP.Style += WS_DISABLED
+      ' An extended style: the window takes clicks but is not activated by them.
+      oCP.ExStyle = oCP.ExStyle Or WS_EX_NOACTIVATE
       Return oCP
     End Get
   End Property
 
-  Private Const WS_DISABLED As Integer = &H8000000
+  Private Const WS_EX_NOACTIVATE As Integer = &H8000000
   Private Const WM_MOUSEACTIVATE As Integer = &H21
   Private Const MA_NOACTIVATE As Integer = &H3
 
