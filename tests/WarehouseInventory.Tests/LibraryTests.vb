@@ -216,7 +216,7 @@ Public Class LibraryTests
                                                             Catch ex As TimeoutException
                                                                 results(n) = "timeout"
                                                             End Try
-                                                        End Sub))
+                                                        End Sub) With {.IsBackground = True})
                 threads.Last().Start()
             Next
             System.Threading.Thread.Sleep(300)   ' each call is past its unlocked check by now
@@ -441,6 +441,46 @@ Public Class LibraryTests
             Assert.Same(spare, v.GetFirstInvalidControl())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub FormValidator_NumberRules_MarkDigitsPastTheTypesRangeInvalid()
+        Using form As New Form()
+            Dim ui As New TextBox, ul As New TextBox, lg As New TextBox
+            form.Controls.AddRange(New Control() {ui, ul, lg})
+            Dim v As New FormValidator()
+            v.AddUInteger(ui, "", 0UI, UInteger.MaxValue)
+            v.AddULong(ul, "", 0UL, ULong.MaxValue)
+            v.AddLong(lg, "", 0L, Long.MaxValue)
+            ui.Text = "4294967295"
+            Assert.True(v.IsControlValid(ui))
+            ui.Text = "9999999999"
+            Assert.False(v.IsControlValid(ui))
+            ul.Text = "18446744073709551615"
+            Assert.True(v.IsControlValid(ul))
+            ul.Text = "99999999999999999999"
+            Assert.False(v.IsControlValid(ul))
+            lg.Text = "9999999999999999999"
+            Assert.False(v.IsControlValid(lg))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ControlUtils_CloneControl_CopiesAGridWithItsColumnsButNotItsRowsOrCurrentCell()
+        Using form As New Form()
+            Dim grid As New DataGridView With {.Name = "grid", .AllowUserToAddRows = False}
+            grid.Columns.Add("Reader", "Reader")
+            grid.Rows.Add("Dock door 1")
+            form.Controls.Add(grid)
+            form.Show()
+            grid.CurrentCell = grid(0, 0)
+            Dim copy As DataGridView = DirectCast(ControlUtils.CloneControl(grid, "2", False), DataGridView)
+            Assert.Equal("grid2", copy.Name)
+            Assert.Equal("Reader", copy.Columns(0).Name)
+            Assert.True(copy.Rows.Cast(Of DataGridViewRow)().All(Function(r) r.IsNewRow))
+            Assert.Null(copy.CurrentCell)
+            Assert.Same(grid(0, 0), grid.CurrentCell)
+        End Using
+    End Sub
 #End Region
 
 #Region "SqlConnectionManager, Data.Misc"
@@ -517,6 +557,33 @@ Public Class LibraryTests
             Assert.EndsWith("~Debug~forced", lines(1))
         Finally
             System.IO.Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    ''' <summary>A GUILogger with an alternate logger, which the library's GUILogger offers to subclasses.</summary>
+    Private Class GUILoggerWithBackup
+        Inherits GUILogger
+        Public Sub New(ByVal list As ListView, ByVal backup As RenleTro.Logger.Logger)
+            MyBase.New(LogLevel.Information, list)
+            mAltLogger = backup
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub GUILogger_ListsMessages_AndPassesOneItCannotFormatToItsAlternateLogger()
+        Dim dir As String = NewTempDir()
+        Try
+            Dim backup As New FileLogger(LogLevel.Information, dir, "Gui")
+            Using list As New ListView
+                Dim log As New GUILoggerWithBackup(list, backup)
+                log.LogMsg(LogLevel.Warning, "Reader {0} lost", "R1")
+                log.LogMsg(LogLevel.Error, "Reader {0} on {1}", "R1")
+                Assert.Equal(1, list.Items.Count)
+                Assert.Equal("Reader R1 lost", list.Items(0).SubItems(2).Text)
+                Assert.EndsWith("~Error~(Logger::FormatMessage) Unable to format message Level:Error [Reader {0} on {1}]", System.IO.File.ReadAllLines(backup.CurrentLogFileName).Single())
+            End Using
+        Finally
+            If System.IO.Directory.Exists(dir) Then System.IO.Directory.Delete(dir, True)
         End Try
     End Sub
 
