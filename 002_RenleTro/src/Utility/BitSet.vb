@@ -137,10 +137,8 @@ Namespace Utility
                     Next
                 End If
 
-                ' Bits shifted into the padding above TotalBits are cleared, as Flip does.
-                Dim BitMask = CByte(&H1 << (TotalBits Mod 8 And 7))
-                If BitMask = 1 Then BitMask = &HFF Else BitMask -= 1
-                BitData(BitData.Length - 1) = BitData(BitData.Length - 1) And BitMask
+                ' Bits shifted into the padding above TotalBits are cleared.
+                If TotalBits Mod 8 <> 0 Then BitData(BitData.Length - 1) = BitData(BitData.Length - 1) And CByte((1 << (TotalBits Mod 8)) - 1)
             ElseIf ShiftBits < 0 Then
                 RightShift(-ShiftBits)
             End If
