@@ -34,6 +34,8 @@ Public Class OnScreenKeyboardButton
     End Sub
 
     Public Sub ShowKeyboard()
+        ' Closing disposes the keyboard, so a closed one is replaced, as the button's click does.
+        If OSK IsNot Nothing AndAlso OSK.IsDisposed Then OSK = New OnScreenKeyboard
         If OSK IsNot Nothing Then
             OSK.Show()
         End If

@@ -112,6 +112,11 @@ Public Class LibraryScreensTests
                 Click(button)
                 Assert.NotSame(osk, ShownKeyboard())
                 Assert.True(ShownKeyboard().IsActive)
+                ' ShowKeyboard after a close shows a new one too.
+                button.CloseKeyboard()
+                Pump(100)
+                button.ShowKeyboard()
+                Assert.True(ShownKeyboard().Visible)
             Finally
                 button.CloseKeyboard()
             End Try
