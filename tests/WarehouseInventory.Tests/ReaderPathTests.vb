@@ -89,6 +89,35 @@ Public Class ReaderPathTests
         End Using
     End Sub
 
+    ' The connection's own configuration asks for the control's 30 dBm, index 81 of the reader's table.
+    <Fact>
+    Public Sub FirstConfiguration_TakesItsPowerIndexFromTheReadersTable()
+        Using Run As New ReaderRun("", Enabled:=False)
+            Assert.True(Run.NextState())
+            Assert.True(Run.Reader.WaitForOutput("antenna 1: HopTableID 1, ChannelIndex 2, TransmitPower index 81 = 30 dBm", 0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub KeyRanges_AtOrAboveTheHighestEntryGiveThatEntryAndItsIndex()
+        Dim Power As New ReaderCapabilities.PowerLookupTable()
+        Dim Frequency As New ReaderCapabilities.FrequencyLookupTable()
+        For Index As UShort = 1 To 3
+            Power.SetEntry(Index, CUShort(Index * 10))
+            Frequency.SetFrequencyEntry(Index, CUShort(Index * 1000))
+        Next
+        Dim LoopIndex As Integer
+        Dim Closest As UShort
+        For Each Request As UShort In {14, 30, 45}
+            Power.FindNextKeyRange(Request, LoopIndex, Closest)
+            Assert.Equal(If(Request = 14, {1, 10}, {3, 30}), {LoopIndex, CInt(Closest)})
+        Next
+        For Each Request As UShort In {1400, 3000, 4500}
+            Frequency.GetFrequencyKeyRange(Request, LoopIndex, Closest)
+            Assert.Equal(If(Request = 1400, {1, 1000}, {3, 3000}), {LoopIndex, CInt(Closest)})
+        Next
+    End Sub
+
     <Fact>
     Public Sub EnabledReader_ReadsTagsIntoEventAndQueue()
         Using Run As New ReaderRun("--tag " & EPC & ":2:-61 --tag 300833B2DDD9014000000002:3:-50 --interval 100")
@@ -128,6 +157,18 @@ Public Class ReaderPathTests
     End Sub
 
     <Fact>
+    Public Sub NoAddress_WaitsBetweenAttemptsInsteadOfFailingOverAndOver()
+        Dim Control As New LLRPControl("", "", New BlockingQueue(Of TagActivity)(1))
+        Dim Changes As Integer = 0
+        AddHandler Control.ConnectionStatusChanged, Sub(Ctrl As LLRPControl, IsConnected As Boolean) Threading.Interlocked.Increment(Changes)
+        Control.Start()
+        Threading.Thread.Sleep(2000)
+        Dim Seen As Integer = Changes
+        Assert.True(Control.ShutdownWithWait(20000))
+        Assert.Equal(0, Seen)
+    End Sub
+
+    <Fact>
     Public Sub RefusedSpec_LeavesTheControlConnectedAndNotReading()
         Using Run As New ReaderRun("--refuse add --tag " & EPC & ":2:-61 --interval 100")
             Assert.True(Run.NextState())
@@ -138,6 +179,34 @@ Public Class ReaderPathTests
             Assert.Equal(0, Run.Connections.Count)
             Assert.True(Run.Control.IsConnected)
             Assert.True(Run.Control.IsIdle)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StatusChange_CarriesTheNewState()
+        Using Run As New ReaderRun("", Enabled:=False)
+            Assert.True(Run.NextState())
+            Dim Until As Date = Date.Now.AddSeconds(10)
+            Do Until Run.Control.IsIdle OrElse Date.Now > Until
+                Threading.Thread.Sleep(20)
+            Loop
+            Dim States As New BlockingCollection(Of LLRPControl.CtrlState)
+            AddHandler Run.Control.StatusChange, Sub(Ctrl As LLRPControl, Status As LLRPControl.CtrlState) States.Add(Status)
+            Run.Control.StartInventory(0)
+            Dim First As LLRPControl.CtrlState
+            Assert.True(States.TryTake(First, 10000))
+            Assert.Equal(LLRPControl.CtrlState.Inventory, First)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StopReadTag_DeletesTheSpecAndEndsTheWait()
+        Using Run As New ReaderRun("", Enabled:=False)
+            Assert.True(Run.NextState())
+            Run.Control.StartReadTag(0)
+            Assert.True(Run.Reader.WaitForOutput("ROSpec 14220 started", 10000))
+            Assert.True(Run.Control.StopReadTagWithWait(5000))
+            Assert.True(Run.Reader.WaitForOutput("deleted 1 ROSpec(s)", 5000))
         End Using
     End Sub
 

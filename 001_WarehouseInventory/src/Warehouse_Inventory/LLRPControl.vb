@@ -679,6 +679,11 @@ Partial Public Class LLRPControl
                 Me.HandleReadTagStart()
                 mPollReader.Set()
 
+            Case CtrlEventId.ReadTagStop
+                ' Deletes the spec and signals the wait of StopReadTagWithWait.
+                Dim Success As Boolean = Me.HandleCancelReadTagRequest(Nothing)
+                SetState(CtrlState.Idle)
+
             Case CtrlEventId.TagsRead
                 RaiseEvent RFIDTagsRead(Me, TryCast(Evt.Data, List(Of TagActivity)))
 
@@ -706,12 +711,12 @@ Partial Public Class LLRPControl
     End Sub
 
     ''' <summary>
-    ''' StatusChange is raised only when the state actually changes, and it is raised before
-    ''' mCurrentState is updated.
+    ''' StatusChange is raised only when the state actually changes, with the new state, and it is
+    ''' raised before mCurrentState is updated.
     ''' </summary>
     Protected Sub SetState(ByVal NewState As CtrlState)
         If (mCurrentState <> NewState) Then
-            RaiseEvent StatusChange(Me, mCurrentState)
+            RaiseEvent StatusChange(Me, NewState)
         End If
         mCurrentState = NewState
     End Sub
@@ -719,11 +724,12 @@ Partial Public Class LLRPControl
 #Region " Connection and Initialization Methods "
     ''' <summary>
     ''' Called on each pass while disconnected. An IP address is preferred over a serial port. A
-    ''' failed connect waits 1000 ms, so attempts repeat about once a second plus connect time.
+    ''' failed connect waits 1000 ms, so attempts repeat about once a second plus connect time. With
+    ''' neither set, the pass counts as a failed connect.
     ''' </summary>
     Private Sub HandleDeviceInitFail()
         SetState(CtrlState.Initializing)
-        Dim Connected As Boolean = True
+        Dim Connected As Boolean = FAILED
         If (mIPAddress.IsNotSet = False) Then
             Connected = ConnectLLRP(mIPAddress)
         ElseIf (mPortName.IsNotSet = False) Then
@@ -803,10 +809,12 @@ Partial Public Class LLRPControl
             Success = EnableImpinjExtensions()
         End If
         If (Success = SUCCESS) Then
-            Success = SetReaderConfiguration()
+            ' The capabilities come first, since SetReaderConfiguration looks its power index up
+            ' in their tables.
+            Success = GetReaderCapabilities()
         End If
         If (Success = SUCCESS) Then
-            Success = GetReaderCapabilities()
+            Success = SetReaderConfiguration()
         End If
 
         If (Success = SUCCESS) Then

@@ -192,8 +192,7 @@ Public Class ReaderCapabilities
             Dim currentIndex As UInt16
             Dim currentElement As UInt16
 
-            ' Both outputs are reset first, so an early exit or an unmatched search leaves them at
-            ' these fallback values.
+            ' Both outputs are reset first, so an early exit leaves them at these fallback values.
             LoopIndex = EmbeddedBlob.ReadInt32(1932)
             ClosestValue = CUShort(EmbeddedBlob.ReadInt32(1936))
 
@@ -221,9 +220,9 @@ Public Class ReaderCapabilities
                         ClosestValue = currentElement
                     End If
 
-                    ' Unlike FindNextKey, a request at or above every entry never reaches this
-                    ' exit. The outputs then keep the values set at the top, not the last entry.
-                    Exit For
+                    ' A request at or above every entry never reaches this exit; it gets the last
+                    ' entry below the loop, as in FindNextKey.
+                    Exit Sub
 
                 Else
 
@@ -233,6 +232,11 @@ Public Class ReaderCapabilities
                 End If
 
             Next
+
+            ' Reached only when the request is at or above every entry: the highest entry and its
+            ' index are given.
+            LoopIndex = previousIndex
+            ClosestValue = previousElement
 
         End Sub
 
@@ -434,8 +438,7 @@ Public Class ReaderCapabilities
             Dim currentIndex As UInt16
             Dim currentElement As UInt16
 
-            ' The outputs are reset first, so a short table or a request above every entry leaves
-            ' these fallback values, not the highest entry.
+            ' The outputs are reset first, so a short table leaves these fallback values.
             LoopIndex = EmbeddedBlob.ReadInt32(2028)
             ClosestValue = CUShort(EmbeddedBlob.ReadInt32(2032))
 
@@ -463,7 +466,7 @@ Public Class ReaderCapabilities
                         ClosestValue = currentElement
                     End If
 
-                    Exit For
+                    Exit Sub
 
                 Else
 
@@ -473,6 +476,11 @@ Public Class ReaderCapabilities
                 End If
 
             Next
+
+            ' Reached only when the request is at or above every entry: the highest entry and its
+            ' index are given.
+            LoopIndex = previousIndex
+            ClosestValue = previousElement
 
         End Sub
 
