@@ -157,6 +157,36 @@ Public Class MainWindowTests
         Assert.Equal("Dock door 1", New RFIDWarehouseDB(DatabaseTests.ConnectionString).Readers.Where(Function(R) R.SerialNumber = Serial).First().ReaderName)
     End Sub
 
+    ' Another user renames the reader while the editor is open, so the save finds no unchanged row.
+    <Fact>
+    Public Sub AFailedSaveShowsTheErrorAndKeepsTheEditorOpen()
+        ResetReaders()
+        Using Editor As New frmEditReader(Serial)
+            Editor.Show()
+            Application.DoEvents()
+            Using Db As New DatabaseTests.TestDb()
+                Db.Run("UPDATE Readers SET ReaderName = @n WHERE SerialNumber = @s",
+                       RenleTro.Data.SqlConnectionManager.AsSqlParameter("@n", "Renamed elsewhere", 50, True),
+                       RenleTro.Data.SqlConnectionManager.AsSqlParameter("@s", Serial, 14, False))
+            End Using
+            Editor.NameTextBox.Text = "Dock door 1 (edited)"
+            Dim Shown As Boolean = False
+            Dim Closer As New Timer With {.Interval = 200}
+            AddHandler Closer.Tick, Sub()
+                                        For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                            If Open IsNot Editor AndAlso Open.Visible Then Shown = True : Open.Close()
+                                        Next
+                                    End Sub
+            Closer.Start()
+            Editor.OkButton.PerformClick()
+            Closer.Stop()
+            Assert.True(Shown)
+            Assert.NotEqual(DialogResult.OK, Editor.DialogResult)
+            Assert.True(Editor.Visible)
+        End Using
+        Assert.Equal("Renamed elsewhere", New RFIDWarehouseDB(DatabaseTests.ConnectionString).Readers.Where(Function(R) R.SerialNumber = Serial).First().ReaderName)
+    End Sub
+
     <Fact>
     Public Sub DoubleClickEditsAReaderAndEnabledStopsOrStartsItsReaderControl()
         ResetReaders()

@@ -85,21 +85,23 @@ Public Class frmEditReader
 					' Copy the form values onto the row fetched through _CodeDB so LINQ to SQL
 					' tracks the change. _RdrInfo is a new object not attached to the context, so
 					' saving it directly would not update the row. First throws if no reader with
-					' this serial is left.
-					Dim _rdr As ReaderInfo = _CodeDB.Readers.Where(Function(rdr) rdr.SerialNumber = _RdrInfo.SerialNumber).Select(Function(rdr) rdr).First
-
-					' Cycle through our columns, updating them accordingly to save.
-					_rdr.IPAddress = _RdrInfo.IPAddress
-					_rdr.Enabled = _RdrInfo.Enabled
-					_rdr.ReaderName = _RdrInfo.ReaderName
-					_rdr.MACAddress = _RdrInfo.MACAddress
-					_rdr.License = _RdrInfo.License
-
+					' this serial is left, and the Catch below reports it.
 					Try
+						Dim _rdr As ReaderInfo = _CodeDB.Readers.Where(Function(rdr) rdr.SerialNumber = _RdrInfo.SerialNumber).Select(Function(rdr) rdr).First
+
+						' Cycle through our columns, updating them accordingly to save.
+						_rdr.IPAddress = _RdrInfo.IPAddress
+						_rdr.Enabled = _RdrInfo.Enabled
+						_rdr.ReaderName = _RdrInfo.ReaderName
+						_rdr.MACAddress = _RdrInfo.MACAddress
+						_rdr.License = _RdrInfo.License
+
 						' Send changes to the database.
 						_CodeDB.SubmitChanges()
 					Catch ex As Exception
 						Dim saveResult As DialogResult = MessageBox.Show(My.Resources.ReaderUpdateErrorMessage & ex.Message)
+						' Nothing was saved, so the dialog stays open instead of returning OK.
+						Return
 					End Try
 
 				End If
