@@ -76,6 +76,18 @@ Public Class TagPathTests
     End Sub
 
     <Fact>
+    Public Sub EnableRegistersTheTagLogForEmailReportsOnce()
+        Dim TagLog As New TagLogManager()
+        Dim Clients = CType(GetType(EmailInterface).GetField("mClients", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), List(Of TagLogManager))
+        TagLog.Enable()
+        Assert.True(TagLog.IsEnabled)
+        Assert.Contains(TagLog, Clients)
+        TagLog.Disable()
+        TagLog.Enable()
+        Assert.Equal(1, Clients.Where(Function(Client) Client Is TagLog).Count())
+    End Sub
+
+    <Fact>
     Public Sub ShuttingDownTagManagerStopsItsTagLog()
         Dim Manager As New TagManager()
         Manager.Start()

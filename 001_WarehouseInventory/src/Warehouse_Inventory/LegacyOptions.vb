@@ -35,14 +35,15 @@ Namespace Warehouse_Inventory
     End Class
 
     ''' <summary>
-    ''' The tag loggers that report by e-mail. This project sends no e-mail; it keeps the list.
+    ''' The tag loggers that report by e-mail. This project sends no e-mail; it keeps the list,
+    ''' each logger once.
     ''' </summary>
     Public NotInheritable Class EmailInterface
         Private Shared ReadOnly mClients As New List(Of TagLogManager)
 
         Public Shared Sub AddClient(ByVal Client As TagLogManager)
             SyncLock mClients
-                mClients.Add(Client)
+                If Not mClients.Contains(Client) Then mClients.Add(Client)
             End SyncLock
         End Sub
     End Class

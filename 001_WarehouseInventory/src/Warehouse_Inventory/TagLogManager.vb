@@ -84,8 +84,7 @@ Public Class TagLogManager
     Public Sub New()
         mWatchdogPeriod = LegacyOptions.TagLoggerWatchdogPeriod
 
-        ' Registration happens only at construction; Enable later sets the flag but does not
-        ' register.
+        ' The flag is still False here, so a new manager is registered by Enable.
         If mDoEmailReport Then
             EmailInterface.AddClient(Me)
         End If
@@ -106,6 +105,7 @@ Public Class TagLogManager
     End Sub
 
     Public Sub Enable()
+        EmailInterface.AddClient(Me)
         mDoEmailReport = True
     End Sub
     Public ReadOnly Property IsConnected As Boolean
