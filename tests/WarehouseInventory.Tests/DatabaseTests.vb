@@ -120,8 +120,8 @@ Public Class DatabaseTests
         Dim Configs = (From Config As AntennaConfig In New RFIDWarehouseDB(ConnectionString).ReaderConfiguration).ToList()
         Dim Gate = Configs.Where(Function(C) C.ReaderId = "104-00-00-0001").ToDictionary(Function(C) C.LocationId)
         Assert.Equal(2, Gate.Count)
-        Assert.Equal(25.0, Gate("104-00-00-00012").TxPower_dBm)
-        Assert.Equal(-60, Gate("104-00-00-00012").RxSens_dBm)
+        Assert.Equal(25.0, Gate("104-00-00-0001/2").TxPower_dBm)
+        Assert.Equal(-60, Gate("104-00-00-0001/2").RxSens_dBm)
     End Sub
 
     <Fact>

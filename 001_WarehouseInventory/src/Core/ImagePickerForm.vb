@@ -22,7 +22,11 @@ Partial Friend NotInheritable Class ImagePickerForm
          Dim ResourceStub As String = String.Empty
          Dim Stream As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(Path)
          Using Stream
-            Bmp = Drawing.Bitmap.FromStream(Stream)
+            ' A bitmap read from a stream needs that stream for its whole life, so a copy that
+            ' does not is returned.
+            Using Img As Image = Drawing.Bitmap.FromStream(Stream)
+               Bmp = New Bitmap(Img)
+            End Using
          End Using
          Return Bmp
       Catch
@@ -61,7 +65,7 @@ Partial Friend NotInheritable Class ImagePickerForm
    End Property
 
    Public Function ShowPickerDialog(ByVal Owner As IWin32Window) As Boolean
-      Dim Result As DialogResult = ShowDialog()
+      Dim Result As DialogResult = ShowDialog(Owner)
       ' True only when the dialog closed with OK; Cancel or Escape gives False.
       Return Me.DialogResult = System.Windows.Forms.DialogResult.OK
    End Function

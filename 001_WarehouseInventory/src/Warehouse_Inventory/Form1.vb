@@ -436,13 +436,18 @@ Public Class Form1
         If rdr Is Nothing Then
             Return
         End If
-        Using sshclient As New SshClient(rdr.IPAddress, 22, "root", "<ssh-password>")
-            sshclient.Connect()
-            sshclient.RunCommand("cisco cisco telnet_siren")
-            Dim output As SshCommand = sshclient.RunCommand("telnetsh")
-            sshclient.Disconnect()
-            sshclient.Dispose()
-        End Using
+        Try
+            Using sshclient As New SshClient(rdr.IPAddress, 22, "root", "<ssh-password>")
+                sshclient.Connect()
+                sshclient.RunCommand("cisco cisco telnet_siren")
+                Dim output As SshCommand = sshclient.RunCommand("telnetsh")
+                sshclient.Disconnect()
+                sshclient.Dispose()
+            End Using
+        Catch ex As Exception
+            ' An offline reader or a refused login is reported, not left to end the program.
+            Collaboration.ErrorMessage(ex.Message)
+        End Try
 
     End Sub
 
@@ -451,13 +456,17 @@ Public Class Form1
         If rdr Is Nothing Then
             Return
         End If
-        Using sshclient As New SshClient(rdr.IPAddress, 22, "root", "<ssh-password>")
-            sshclient.Connect()
-            Dim output As SshCommand = sshclient.RunCommand("enable telnet_siren")
-            Dim result As SshCommand = sshclient.RunCommand("telnetsh")
-            sshclient.Disconnect()
-            sshclient.Dispose()
-        End Using
+        Try
+            Using sshclient As New SshClient(rdr.IPAddress, 22, "root", "<ssh-password>")
+                sshclient.Connect()
+                Dim output As SshCommand = sshclient.RunCommand("enable telnet_siren")
+                Dim result As SshCommand = sshclient.RunCommand("telnetsh")
+                sshclient.Disconnect()
+                sshclient.Dispose()
+            End Using
+        Catch ex As Exception
+            Collaboration.ErrorMessage(ex.Message)
+        End Try
     End Sub
 End Class
 End Namespace

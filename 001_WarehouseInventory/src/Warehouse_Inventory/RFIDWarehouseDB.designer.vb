@@ -47,7 +47,8 @@ Public Class AntennaConfig
 	
 	Public ReadOnly Property LocationId As String
 		Get
-			Return Me.ReaderId & Me.AntennaNumber.ToString()
+			' The separator gives each reader/antenna pair its own id, in TagActivity.LocationId's form.
+			Return Me.ReaderId & "/" & Me.AntennaNumber.ToString()
 		End Get
 	End Property
 	

@@ -57,9 +57,9 @@ Public Class TagActivity
 
     Public ReadOnly Property LocationId As String
         Get
-            ' Plain concatenation with no separator: reader "12" with antenna 3 gives "123", the
-            ' same as reader "1" with antenna 23.
-            Return ReaderNumber + Antenna.ToString()
+            ' The separator keeps reader "12" with antenna 3 ("12/3") apart from reader "1" with
+            ' antenna 23 ("1/23"); AntennaConfig.LocationId gives the same form.
+            Return ReaderNumber + "/" + Antenna.ToString()
         End Get
     End Property
 

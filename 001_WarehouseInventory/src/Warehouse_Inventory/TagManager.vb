@@ -1,6 +1,7 @@
 Option Strict On
 Option Explicit On
 
+Imports RenleTro.Logger
 Imports RenleTro.Utility
 Imports RenleTro.Threading
 Imports RenleTro.Transport
@@ -45,7 +46,7 @@ Namespace Warehouse_Inventory
 
     ''' <summary>
     ''' Drains every queued read, then waits on the stop event. A stop therefore takes effect only
-    ''' after the queue is empty, and an exception is dropped so the loop keeps running.
+    ''' after the queue is empty, and an exception is logged and the loop keeps running.
     ''' </summary>
     Protected Overrides Sub ThreadMain()
       Dim [Handles](1) As System.Threading.WaitHandle
@@ -70,6 +71,7 @@ Namespace Warehouse_Inventory
           End If
 
         Catch ex As Exception
+          Log(LogLevel.Warning, "Error in {0}: {1}", Me.Name, ex.ToString())
         End Try
       Loop Until ExitLoop
 
