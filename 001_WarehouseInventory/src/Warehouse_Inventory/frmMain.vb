@@ -526,13 +526,18 @@ Partial Public Class frmMain
         rdrc = TryCast(ReaderListView.SelectedObject, frmMain.ReaderDisplay)
         If rdrc IsNot Nothing Then
             'Enable the hubs on the reader
-            Using Client As New SshClient(rdrc.IPAddress, 22, "<username>", "<password>")
-                Client.Connect()
-                Client.RunCommand("<enable hubs command>")
-                Client.RunCommand("<apply command>")
-                Client.Disconnect()
-                Client.Dispose()
-            End Using
+            Try
+                Using Client As New SshClient(rdrc.IPAddress, 22, "<username>", "<password>")
+                    Client.Connect()
+                    Client.RunCommand("<enable hubs command>")
+                    Client.RunCommand("<apply command>")
+                    Client.Disconnect()
+                    Client.Dispose()
+                End Using
+            Catch ex As Exception
+                ' An offline reader or a refused login is reported, not left to end the program.
+                Collaboration.ErrorMessage(ex.Message)
+            End Try
         End If
     End Sub
 
@@ -543,13 +548,17 @@ Partial Public Class frmMain
         rdrc = TryCast(ReaderListView.SelectedObject, frmMain.ReaderDisplay)
         If rdrc IsNot Nothing Then
             'Disable the hubs on the reader
-            Using Client As New SshClient(rdrc.IPAddress, 22, "<username>", "<password>")
-                Client.Connect()
-                Client.RunCommand("<disable hubs command>")
-                Client.RunCommand("<apply command>")
-                Client.Disconnect()
-                Client.Dispose()
-            End Using
+            Try
+                Using Client As New SshClient(rdrc.IPAddress, 22, "<username>", "<password>")
+                    Client.Connect()
+                    Client.RunCommand("<disable hubs command>")
+                    Client.RunCommand("<apply command>")
+                    Client.Disconnect()
+                    Client.Dispose()
+                End Using
+            Catch ex As Exception
+                Collaboration.ErrorMessage(ex.Message)
+            End Try
         End If
     End Sub
 
