@@ -250,17 +250,6 @@ Public Class LibraryScreensTests
         Assert.Equal(2, OleStore.GetIntegerValue(2.5, -1))   ' CInt rounds half to even
         Assert.Equal(-1, OleStore.GetIntegerValue(DBNull.Value, -1))
     End Sub
-
-    <Fact>
-    Public Sub OleConnectionManager_WritesADoubleWithAPointUnderACommaCulture()
-        Dim saved As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
-        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
-        Try
-            Assert.Equal("25.5", OleStore.AsValueString(25.5))
-        Finally
-            System.Threading.Thread.CurrentThread.CurrentCulture = saved
-        End Try
-    End Sub
 #End Region
 
 End Class

@@ -499,11 +499,12 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub SqlConnectionManager_AsValueString_WritesADoubleWithAPointUnderACommaCulture()
+    Public Sub SqlAndOleConnectionManagers_AsValueString_WriteADoubleWithAPointUnderACommaCulture()
         Dim saved As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
         System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("de-DE")
         Try
             Assert.Equal("25.5", SqlConnectionManager.AsValueString(25.5))
+            Assert.Equal("25.5", OleConnectionManager.AsValueString(25.5))
         Finally
             System.Threading.Thread.CurrentThread.CurrentCulture = saved
         End Try
