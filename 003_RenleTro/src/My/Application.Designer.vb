@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Namespace App.Holders
+Namespace My
     
     Partial Friend NotInheritable Class MyApplication
         Inherits Global.Microsoft.VisualBasic.ApplicationServices.ApplicationBase
