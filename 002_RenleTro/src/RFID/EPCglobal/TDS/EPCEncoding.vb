@@ -14,11 +14,11 @@ Namespace RFID.EPCglobal.TDS
         Protected Const EPCDataIndexSubHeader As Integer = 0
         Protected Const ReservedByteMask As UInt16 = &HFFUS
         Protected Const DEFAULT_GEN2_DSFID As Byte = 0
-        Protected Const E90 As String = "The EPC data is too short to hold the header and sub-header"
+        Protected Const EPCDataTooShortMessage As String = "The EPC data is too short to hold the header and sub-header"
         ''' <summary>
         ''' Exactly 28 printable ASCII characters, space through tilde.
         ''' </summary>
-        Protected Const AF28 As String = "^[\x20-\x7E]{28}$"
+        Protected Const PrintableAscii28Pattern As String = "^[\x20-\x7E]{28}$"
 
         Private Const RawUriPrefix As String = "urn:epc:raw:"
         ''' <summary>

@@ -151,13 +151,11 @@ Namespace RenleTro.GalaxyTrack.GE
 
         Public Function GetDisplayString() As String
             Dim display As String = "GE-240: Galaxy Track - Tag Type: {0}, Description: {1}"
-            Dim idString As String = TagTypeIdentifier
-            Dim typeString As String = idString.Trim(" "c)
-            Dim descString As String = Description
+            Dim typeString As String = TagTypeIdentifier.Trim(" "c)
 
             ' Strips the padding added on encode; a description that really ends in spaces is
             ' shown without them.
-            Return String.Format(display, typeString, descString.TrimEnd(" "c))
+            Return String.Format(display, typeString, Description.TrimEnd(" "c))
         End Function
 
 #Region "Comparison & Equality"
@@ -321,7 +319,7 @@ Namespace RenleTro.GalaxyTrack.GE
         Public Shared Function FilterValueToAFI(ByVal FilterValue As FilterValues) As Byte
             ' Sets the top two AFI bits and keeps the filter in the low bits; for example Pallet
             ' (2) gives 192 Or 2 = 194 (&HC2).
-            Return CByte(192 Or CByte(FilterValue))
+            Return CByte(NonEPCTagType Or CByte(FilterValue))
         End Function
 
         Public Shared Function AFIToFilterValue(ByVal AFI As Byte) As FilterValues
@@ -371,7 +369,7 @@ Namespace RenleTro.GalaxyTrack.GE
         ''' </summary>
         Public Shared Function IsValidDescription(ByVal Description As String) As Boolean
             Try
-                Dim encoded As Byte() = EncodeDescription(Description)
+                EncodeDescription(Description)
             Catch ex As Exception
                 Return False
             End Try
@@ -383,18 +381,18 @@ Namespace RenleTro.GalaxyTrack.GE
 #Region "Functional set from Sub Class"
         Protected Overrides ReadOnly Property _EncodingScheme() As String
             Get
-                Return "GE-240"
+                Return EncodingScheme
             End Get
         End Property
 
         Protected Overrides ReadOnly Property _UriTagType() As String
             Get
-                Return "GE-240"
+                Return UriTagType
             End Get
         End Property
 
         Protected Overloads Shared Sub ValidateFilterValue(ByVal FilterValue As FilterValues)
-            If FilterValue < 0 Or 7 < FilterValue Then
+            If FilterValue < MinFilterValue Or MaxFilterValue < FilterValue Then
                 Throw New TDSEncodingException(EncodingScheme, "FilterValue", FilterValue, _
                     MinFilterValue, MaxFilterValue)
             End If
@@ -403,12 +401,12 @@ Namespace RenleTro.GalaxyTrack.GE
         Protected Shared Function EncodeDescription(ByVal Description As String) As Byte()
             ' Length is checked before padding, so an empty description is rejected rather than
             ' padded to 28 spaces.
-            If Description.Length < 1 Then
+            If Description.Length < MinDescriptionRefLength Then
                 Throw New TDSEncodingException(EncodingScheme, "Description", Description, _
                     "EPC-64 tags must have at least one Description character")
             End If
 
-            If Description.Length > 28 Then
+            If Description.Length > MaxDescriptionRefLength Then
                 Throw New TDSEncodingException(EncodingScheme, "Description", Description, _
                     "Too many Description characters")
             End If
@@ -416,22 +414,20 @@ Namespace RenleTro.GalaxyTrack.GE
             ' Padding makes the encoding always 28 bytes; for example "AB" is followed by 26
             ' spaces. Trailing spaces therefore cannot be told apart from padding when the value
             ' is decoded.
-            Description = Description.PadRight(28, " "c)
+            Description = Description.PadRight(MaxDescriptionRefLength, " "c)
 
-            If Not Regex.IsMatch(Description, CStr(AF28)) Then
+            If Not Regex.IsMatch(Description, PrintableAscii28Pattern) Then
                 Throw New TDSEncodingException(EncodingScheme, "Description", Description, _
                     "Includes symbol(s) that are not alphanumeric")
             End If
 
-            Dim rawDescription As Byte() = System.Text.Encoding.ASCII.GetBytes(Description)
-
-            Return rawDescription
+            Return System.Text.Encoding.ASCII.GetBytes(Description)
         End Function
 
         Protected Shared Function DecodeDescription(ByVal EncodedDescription() As Byte) As String
             Dim Description As String = System.Text.Encoding.ASCII.GetString(EncodedDescription, 0, EncodedDescription.Length)
 
-            If Not Regex.IsMatch(Description, CStr(AF28)) Then
+            If Not Regex.IsMatch(Description, PrintableAscii28Pattern) Then
                 Throw New TDSEncodingException(EncodingScheme, "Description", Description, _
                     "Includes symbol(s) that are not alphanumeric")
             End If
@@ -446,9 +442,7 @@ Namespace RenleTro.GalaxyTrack.GE
             ' ASCII characters.
             bw.Write(CUShort(Data And UInt16.MaxValue))
 
-            Dim decoded As String = System.Text.Encoding.ASCII.GetString(bw.Data)
-
-            Return decoded
+            Return System.Text.Encoding.ASCII.GetString(bw.Data)
         End Function
 #End Region
 

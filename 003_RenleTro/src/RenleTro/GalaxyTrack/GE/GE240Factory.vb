@@ -1,7 +1,6 @@
 Imports RenleTro.Utility
 Imports RenleTro.RFID.EPCglobal.TDS
 Imports RenleTro.GalaxyTrack.GE.MelleLio
-Imports P = RenleTro.RFID.EPCglobal.TDS.Parameters
 
 Namespace RenleTro.GalaxyTrack.GE
 

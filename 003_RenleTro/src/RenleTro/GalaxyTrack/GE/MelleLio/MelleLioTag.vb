@@ -124,7 +124,7 @@ End Function
 Public ReadOnly Property Header() As Byte
   Get
     If (mEPCData.Length <= EPCDataIndexHeader) Then
-       Throw New InvalidDataException(E90)
+       Throw New InvalidDataException(EPCDataTooShortMessage)
     End If
     Return CByte(mEPCData(EPCDataIndexHeader) >> EPCDataIndexHeaderShift)
   End Get
@@ -133,7 +133,7 @@ End Property
 Public ReadOnly Property SubHeader() As Byte
   Get
     If (mEPCData.Length <= EPCDataIndexSubHeader) Then
-       Throw New InvalidDataException(E90)
+       Throw New InvalidDataException(EPCDataTooShortMessage)
     End If
     Return CByte(mEPCData(EPCDataIndexSubHeader) And ReservedByteMask)
   End Get
