@@ -334,15 +334,15 @@ Namespace Utility
         ''' Nothing makes this instance compare greater.
         ''' </summary>
         Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
-            Dim BitSet2 As BitSet = TryCast(obj, BitSet)
-            If BitSet2 Is Nothing Then Return 1
-            Dim MinLength As Integer = Math.Min(BitData.Length, BitSet2.BitData.Length)
+            Dim Other As BitSet = TryCast(obj, BitSet)
+            If Other Is Nothing Then Return 1
+            Dim MinLength As Integer = Math.Min(BitData.Length, Other.BitData.Length)
             For i = 0 To MinLength - 1
-                If BitData(i) < BitSet2.BitData(i) Then Return -1
-                If BitData(i) > BitSet2.BitData(i) Then Return 1
+                If BitData(i) < Other.BitData(i) Then Return -1
+                If BitData(i) > Other.BitData(i) Then Return 1
             Next
-            If BitData.Length < BitSet2.BitData.Length Then Return -1
-            If BitData.Length > BitSet2.BitData.Length Then Return 1
+            If BitData.Length < Other.BitData.Length Then Return -1
+            If BitData.Length > Other.BitData.Length Then Return 1
             Return 0
         End Function
 

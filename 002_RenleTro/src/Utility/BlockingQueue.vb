@@ -395,7 +395,7 @@ Public Class BlockingQueue(Of T)
     ''' returns after 120 ms leaves 380 ms. Timeout.Infinite is never reduced.
     ''' </summary>
     Protected Function WaitOnManualResetEvent(ByVal mre As System.Threading.ManualResetEvent, ByRef millisecondsTimeout As Integer) As Boolean
-        Dim stop1 As DateTime
+        Dim StartTime As DateTime
 
         ' Check for special value (and don't wait, inf wait)
         If ((millisecondsTimeout <> System.Threading.Timeout.Infinite) AndAlso _
@@ -406,7 +406,7 @@ Public Class BlockingQueue(Of T)
         End If
 
         ' Track our start time
-        stop1 = DateTime.Now
+        StartTime = DateTime.Now
 
         ' Wait
         If (Not mre.WaitOne(millisecondsTimeout, False)) Then
@@ -418,7 +418,7 @@ Public Class BlockingQueue(Of T)
         If (millisecondsTimeout <> System.Threading.Timeout.Infinite) Then
 
             ' Reduce the number of ms left on our timer
-            millisecondsTimeout -= CInt(CLng((DateTime.Now - stop1).TotalMilliseconds))
+            millisecondsTimeout -= CInt(CLng((DateTime.Now - StartTime).TotalMilliseconds))
 
         End If
 

@@ -16,50 +16,50 @@ Public Module Misc
 	''' Nothing, "" gives an empty array, and any bad pair gives FormatException.
 	''' </summary>
 	Public Function HexStringToByteArray(ByVal HexString As String) As Byte()
-		Dim temp As Byte()
+		Dim Result As Byte()
 		If HexString Is Nothing Then
 			Return Nothing
 		ElseIf HexString.Length = 0 Then
 			Return New Byte() {}
 		Else
-			Dim x As Integer = (HexString.Length + 1) \ 2
-			HexString = HexString.PadLeft(x * 2, CType("0"c, Char))
+			Dim PairCount As Integer = (HexString.Length + 1) \ 2
+			HexString = HexString.PadLeft(PairCount * 2, "0"c)
 
-			ReDim temp(0 To x - 1)
+			ReDim Result(0 To PairCount - 1)
 			Try
-				For i As Integer = 0 To temp.Length - 1
-					temp(i) = Byte.Parse(HexString.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber)
+				For i As Integer = 0 To Result.Length - 1
+					Result(i) = Byte.Parse(HexString.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber)
 				Next
 			Catch ex As Exception
 				Throw New FormatException("Invalid hexadecimal sequence.")
 			End Try
 		End If
-		Return temp
+		Return Result
 	End Function
 
 	''' <summary>
 	''' Same pairing as HexStringToByteArray, so each element holds only 0 to 255.
 	''' </summary>
 	Public Function HexStringToUInt16Array(HexString As String) As UInt16()
-		Dim temp As UInt16()
+		Dim Result As UInt16()
 		If HexString Is Nothing Then
 			Return Nothing
 		ElseIf HexString.Length = 0 Then
 			Return New UInt16() {}
 		Else
-			Dim x As Integer = (HexString.Length + 1) \ 2
-			HexString = HexString.PadLeft(x * 2, CType("0"c, Char))
+			Dim PairCount As Integer = (HexString.Length + 1) \ 2
+			HexString = HexString.PadLeft(PairCount * 2, "0"c)
 
-			ReDim temp(0 To x - 1)
+			ReDim Result(0 To PairCount - 1)
 			Try
-				For i As Integer = 0 To temp.Length - 1
-					temp(i) = UInt16.Parse(HexString.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber)
+				For i As Integer = 0 To Result.Length - 1
+					Result(i) = UInt16.Parse(HexString.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber)
 				Next
 			Catch ex As Exception
 				Throw New FormatException("Invalid hexadecimal sequence.")
 			End Try
 		End If
-		Return temp
+		Return Result
 	End Function
 End Module
 End Namespace

@@ -57,11 +57,11 @@ Public Class ServiceMonitor
 
 	Protected Overrides Sub ThreadMain()
 		InitControl()
-		Dim h As WaitHandle() = New WaitHandle() {ShutdownEvent, mThreadTrigger}
-		Dim line = 0
+		Dim WaitHandles As WaitHandle() = New WaitHandle() {ShutdownEvent, mThreadTrigger}
+		Dim SignalledIndex = 0
 		Do Until ShutdownEvent.WaitOne(0, False)
-			line = WaitHandle.WaitAny(h, cMaxServiceControlInterval)
-			Select Case line
+			SignalledIndex = WaitHandle.WaitAny(WaitHandles, cMaxServiceControlInterval)
+			Select Case SignalledIndex
 				Case 0
 				Case 1
 					' Reset comes before reopening, so a rename that arrives during the reopen is

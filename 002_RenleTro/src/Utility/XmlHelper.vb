@@ -9,15 +9,15 @@ Namespace Utility
 #If Not SILVERLIGHT Then
 
         Public Function GetClassName(ByVal Obj As Object) As String
-            Dim text = Obj.GetType().ToString()
+            Dim FullTypeName = Obj.GetType().ToString()
             ' Keeps the part after the last dot, e.g. "RenleTro.Utility.XmlHelper" gives
             ' "XmlHelper".
-            Return text.Split(CType(".", Char()))(text.Split(CType(".", Char())).Length - 1)
+            Return FullTypeName.Split(CType(".", Char()))(FullTypeName.Split(CType(".", Char())).Length - 1)
         End Function
 
         Public Function GetClassName(ByVal T As Type) As String
-            Dim text = T.ToString()
-            Return text.Split(CType(".", Char()))(text.Split(CType(".", Char())).Length - 1)
+            Dim FullTypeName = T.ToString()
+            Return FullTypeName.Split(CType(".", Char()))(FullTypeName.Split(CType(".", Char())).Length - 1)
         End Function
 
         ''' <summary>
@@ -62,8 +62,7 @@ Namespace Utility
         Public Function XmlDeserialize(Of TObj As New)(ByVal TextReader As TextReader) As TObj
 
             Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(TObj))
-            Dim obj As TObj = DirectCast(serializer.Deserialize(TextReader), TObj)
-            Return obj
+            Return DirectCast(serializer.Deserialize(TextReader), TObj)
         End Function
 
         ''' <summary>
