@@ -117,8 +117,7 @@ Public Module ControlUtils
 			retval = dstPnl
 		ElseIf (className = GetType(MenuStrip).Name.ToLower()) Then
 			' MenuStrip
-			Dim srcMs As MenuStrip = CType(srcCtrl, MenuStrip)
-			retval = CloneMenuStrip(srcMs, nameSuffix)
+			retval = CloneMenuStrip(CType(srcCtrl, MenuStrip), nameSuffix)
 		Else
 			' The type and name are logged before the throw so the unsupported control can be
 			' identified.
@@ -203,7 +202,7 @@ Public Module ControlUtils
 			For Each tsi As ToolStripItem In srcMi.DropDownItems
 				Dim childTSIClone As ToolStripItem = CloneToolStripItem(tsi, nameSuffix)
 				If childTSIClone IsNot Nothing Then
-					Dim i As Integer = dstTSMI.DropDownItems.Add(childTSIClone)
+					dstTSMI.DropDownItems.Add(childTSIClone)
 					' A drop-down item reads Visible as False while its menu is closed, so the
 					' copied value is reset here. This also shows items that were hidden on
 					' purpose.

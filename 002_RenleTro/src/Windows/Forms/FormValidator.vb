@@ -573,7 +573,7 @@ Namespace Windows.Forms
             RemoveHandler FoundRule.TargetControl.LostFocus, AddressOf Me.UpdateTextFormat
             ' This restores the colour captured when the rule was created.
             FoundRule.TargetControl.BackColor = FoundRule.OriginalBackColor
-            Dim result As Boolean = Validators.Remove(FoundRule)
+            Validators.Remove(FoundRule)
          End If
       End Sub
 
@@ -593,65 +593,65 @@ Namespace Windows.Forms
       '+-----------------------------------------------------------------------------
       '| Raise the ControlValidated event
       '+-----------------------------------------------------------------------------
-      Private Sub OnControlValidated(ByVal ce As ControlRule)
-         RaiseEvent ControlValidated(ce.TargetControl, ce.IsValid)
+      Private Sub OnControlValidated(ByVal rule As ControlRule)
+         RaiseEvent ControlValidated(rule.TargetControl, rule.IsValid)
       End Sub
       ''' <summary>
       ''' Handlers look up the rule only through the control's Tag, so any Tag the caller had set is
       ''' overwritten. Registering the same control twice leaves Tag on the newer rule while both
       ''' entries stay in the list.
       ''' </summary>
-      Private Sub AddValidatorFor(profile As ControlRule, ByVal InitValue As String)
-         profile.TargetControl.Tag = profile
-         Validators.Add(profile)
+      Private Sub AddValidatorFor(rule As ControlRule, ByVal InitValue As String)
+         rule.TargetControl.Tag = rule
+         Validators.Add(rule)
          ' Text is set before the handlers are attached, so this assignment triggers no
          ' TextChanged validation. The explicit Revalidate below sets the starting colour and
          ' IsValid and raises ControlValidated once.
-         profile.TargetControl.Text = InitValue
-         AddHandler profile.TargetControl.KeyPress, AddressOf Me.PreventEnterText
-         AddHandler profile.TargetControl.TextChanged, AddressOf Me.UpdateControlColor
-         If TypeOf profile.TargetControl Is ComboBox Then
+         rule.TargetControl.Text = InitValue
+         AddHandler rule.TargetControl.KeyPress, AddressOf Me.PreventEnterText
+         AddHandler rule.TargetControl.TextChanged, AddressOf Me.UpdateControlColor
+         If TypeOf rule.TargetControl Is ComboBox Then
             ' Selection changes also trigger revalidation, because ComboBox validity depends on
             ' SelectedIndex.
-            AddHandler CType(profile.TargetControl, ComboBox).SelectedIndexChanged, AddressOf Me.ComboSelectionChanged
+            AddHandler CType(rule.TargetControl, ComboBox).SelectedIndexChanged, AddressOf Me.ComboSelectionChanged
          End If
          ' LostFocus drives trimming and reformatting.
-         AddHandler profile.TargetControl.LostFocus, AddressOf Me.UpdateTextFormat
+         AddHandler rule.TargetControl.LostFocus, AddressOf Me.UpdateTextFormat
          ' Raise the ControlValidated event 
-         profile.Revalidate()
+         rule.Revalidate()
       End Sub
 #End Region
 #Region "Event Handlers"
       Private Sub ComboSelectionChanged(sender As Object, e As System.EventArgs)
          Dim ctrl As Control = TryCast(sender, Control)
          If ctrl IsNot Nothing Then
-            Dim cp As ControlRule = TryCast(ctrl.Tag, ControlRule)
-            If cp IsNot Nothing Then cp.Revalidate()
+            Dim rule As ControlRule = TryCast(ctrl.Tag, ControlRule)
+            If rule IsNot Nothing Then rule.Revalidate()
          End If
       End Sub
       Private Sub PreventEnterText(sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
          Dim ctrl As Control = TryCast(sender, Control)
          If ctrl IsNot Nothing Then
-            Dim cp As ControlRule = TryCast(ctrl.Tag, ControlRule)
-            If cp IsNot Nothing Then cp.OnKeyPress(ctrl, e)
+            Dim rule As ControlRule = TryCast(ctrl.Tag, ControlRule)
+            If rule IsNot Nothing Then rule.OnKeyPress(ctrl, e)
          End If
       End Sub
       Private Sub UpdateControlColor(sender As Object, e As System.EventArgs)
          Dim ctrl As Control = TryCast(sender, Control)
          If ctrl IsNot Nothing Then
-            Dim cp As ControlRule = TryCast(ctrl.Tag, ControlRule)
-            If cp IsNot Nothing Then cp.Revalidate()
+            Dim rule As ControlRule = TryCast(ctrl.Tag, ControlRule)
+            If rule IsNot Nothing Then rule.Revalidate()
          End If
       End Sub
       Private Sub UpdateTextFormat(sender As Object, e As System.EventArgs)
          Dim ctrl As Control = TryCast(sender, Control)
          If ctrl IsNot Nothing Then
-            Dim cp As ControlRule = TryCast(ctrl.Tag, ControlRule)
+            Dim rule As ControlRule = TryCast(ctrl.Tag, ControlRule)
             ' Assigning the trimmed text raises TextChanged, which revalidates, so IsValid on the
             ' next line already reflects the trimmed text.
-            If cp.AutoTrim Then ctrl.Text = Trim(ctrl.Text)
+            If rule.AutoTrim Then ctrl.Text = Trim(ctrl.Text)
             ' Invalid text is left exactly as typed, and only valid text reaches the reformatter.
-            If cp.IsValid Then cp.Reformat()
+            If rule.IsValid Then rule.Reformat()
          End If
       End Sub
 #End Region
