@@ -39,7 +39,7 @@ Namespace Data
                 selectSrcCommand.CommandText = SourceSql
                 Dim selectSrcReader As IDataReader = selectSrcCommand.ExecuteReader
 
-                Dim selectDstCommand As IDbCommand = Destination.CreateCommand()
+                Dim insertCommand As IDbCommand = Destination.CreateCommand()
 
                 Dim DstColumns As New List(Of String)()
                 Dim DstColumnsParams As New List(Of String)()
@@ -49,20 +49,20 @@ Namespace Data
                 For Each row As DataRow In sourceSch.Rows
                     Dim columnName As String = CStr(row.Item("ColumnName"))
                     Dim columnParam As String = String.Concat("@", columnName)
-                    Dim columnSearchParam As IDbDataParameter = selectDstCommand.CreateParameter()
-                    columnSearchParam.ParameterName = columnName
+                    Dim insertParameter As IDbDataParameter = insertCommand.CreateParameter()
+                    insertParameter.ParameterName = columnName
                     ' This placeholder is replaced by the row value before every insert.
-                    columnSearchParam.Value = columnParam
+                    insertParameter.Value = columnParam
 
                     If row.Item("DataType") Is GetType(DateTime) Then
-                        columnSearchParam.DbType = DbType.DateTime
+                        insertParameter.DbType = DbType.DateTime
                     End If
 
                     If String.Compare(CStr(row.Item("AllowDBNull")), "True", True) = 0 AndAlso row.Item("DataType") Is GetType(DateTime) Then
-                        columnSearchParam.DbType = DbType.Date
+                        insertParameter.DbType = DbType.Date
                     End If
 
-                    Dim indexOfCurrentParameter As Int32 = selectDstCommand.Parameters.Add(columnSearchParam)
+                    insertCommand.Parameters.Add(insertParameter)
 
                     DstColumns.Add(columnName)
                     DstColumnsParams.Add(columnParam)
@@ -77,16 +77,16 @@ Namespace Data
                     clearCmd.Connection = Destination
                     clearCmd.Transaction = DstTrans
                     clearCmd.CommandText = String.Format("DELETE FROM [{0}]", DstTableName)
-                    Dim clearedRows As Int32 = clearCmd.ExecuteNonQuery()
+                    clearCmd.ExecuteNonQuery()
 
-                    selectDstCommand.Connection = Destination
-                    selectDstCommand.Transaction = DstTrans
-                    selectDstCommand.CommandText = String.Format("INSERT INTO [{0}] ({1}) VALUES ({2});", DstTableName,
+                    insertCommand.Connection = Destination
+                    insertCommand.Transaction = DstTrans
+                    insertCommand.CommandText = String.Format("INSERT INTO [{0}] ({1}) VALUES ({2});", DstTableName,
                                                        String.Join(",", DstColumns.ToArray()),
                                                        String.Join(",", DstColumnsParams.ToArray()))
 
                     While selectSrcReader.Read
-                        For Each param As IDbDataParameter In selectDstCommand.Parameters
+                        For Each param As IDbDataParameter In insertCommand.Parameters
                             ' Values are read by parameter name, which is the source column name,
                             ' so the destination needs columns with the same names.
                             Dim colValue As Object = selectSrcReader(param.ParameterName)
@@ -108,7 +108,7 @@ Namespace Data
                         Next
 
                         ' One INSERT runs per source row. An empty source commits an empty table.
-                        Dim insertedRows As Int32 = selectDstCommand.ExecuteNonQuery()
+                        insertCommand.ExecuteNonQuery()
                     End While
 
                     DstTrans.Commit()

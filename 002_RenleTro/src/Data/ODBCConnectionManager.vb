@@ -164,14 +164,14 @@ Namespace Data
                     OdbcCmd.CommandText = CmdText
                     ' If ExecuteReader throws, the reader is never assigned and the outer handler
                     ' logs the error.
-                    Dim OdbcDatarReader As OdbcDataReader = OdbcCmd.ExecuteReader()
+                    Dim Reader As OdbcDataReader = OdbcCmd.ExecuteReader()
                     Try
 
                         ' do we have any records?
-                        If OdbcDatarReader.Read Then
+                        If Reader.Read Then
                             Try
                                 ' get the value of the first column
-                                ExecuteSingleItemQuery = IIf(IsDBNull(OdbcDatarReader(0)), Nothing, OdbcDatarReader(0))
+                                ExecuteSingleItemQuery = IIf(IsDBNull(Reader(0)), Nothing, Reader(0))
                             Catch ex As Exception
                                 ExecuteSingleItemQuery = Nothing
                                 LogException(ex, CmdText)
@@ -182,7 +182,7 @@ Namespace Data
                         LogException(ex, CmdText)
                     Finally
                         ' cleanup the reader use
-                        OdbcDatarReader.Dispose()
+                        Reader.Dispose()
                     End Try
 
                 Catch ex As Exception

@@ -29,7 +29,7 @@ Public MustInherit Class OleConnectionManager
     End Property
 
     Public Sub OpenDatabase(ByVal ConnectionString As String, _
-                            Optional ByVal ConnnectionTimeout As Integer = 5)
+                            Optional ByVal ConnectionTimeout As Integer = 5)
         'Close the current connection if needed
         If (mOleConnection IsNot Nothing) Then
             ' The old connection is closed before the new open is tried, so a failed open leaves
@@ -40,7 +40,7 @@ Public MustInherit Class OleConnectionManager
         'Open the new connection
         Try
             Dim Builder As New OleDb.OleDbConnectionStringBuilder(ConnectionString)
-            Builder("Connect Timeout") = ConnnectionTimeout
+            Builder("Connect Timeout") = ConnectionTimeout
             mOleConnection = New OleDb.OleDbConnection(Builder.ConnectionString)
             mOleConnection.Open()
         Catch ex As Exception
@@ -208,12 +208,12 @@ Public MustInherit Class OleConnectionManager
     Public Function ExecuteCountQuery(ByVal CmdText As String) As Integer
         Dim retVal As Integer = 0
         Try
-            Dim obj As Object = ExecuteSingleItemQuery(CmdText)
-            If (obj IsNot Nothing) Then
+            Dim Result As Object = ExecuteSingleItemQuery(CmdText)
+            If (Result IsNot Nothing) Then
                 Try
                     ' DBNull, text that does not convert, and counts beyond Integer range all end
                     ' up as 0.
-                    retVal = CType(obj, Integer)
+                    retVal = CType(Result, Integer)
                 Catch ex As Exception
                     retVal = 0
                 End Try
@@ -392,10 +392,10 @@ Public MustInherit Class OleConnectionManager
         If Not SqlEx Is Nothing Then
             Logger.Log(Logger.LogLevel.Error, "SQL Exception: {0}", SqlEx.Errors.ToString)
             ' The error index shown in the log starts at 1.
-            Dim dx As Integer = 1
+            Dim ErrorIndex As Integer = 1
             For Each err As OleDb.OleDbError In SqlEx.Errors
-                Logger.Log(Logger.LogLevel.Error, "SQL Exception error detail index({0}): Number({1})  Message({2})  StackTrace({3})  Source({4})", dx, err.NativeError, err.Message, err.SQLState, err.Source)
-                dx += 1
+                Logger.Log(Logger.LogLevel.Error, "SQL Exception error detail index({0}): Number({1})  Message({2})  StackTrace({3})  Source({4})", ErrorIndex, err.NativeError, err.Message, err.SQLState, err.Source)
+                ErrorIndex += 1
             Next
             ' OpenDatabase passes Nothing, so no command line is logged for connection failures.
             If CmdText IsNot Nothing Then

@@ -26,14 +26,14 @@ Namespace Data
 		End Property
 #End Region
 #Region "Public Methods"
-		Public Sub OpenDatabase(ByVal ConnectionString As String, Optional ConnnectionTimeout As Integer = 5)
+		Public Sub OpenDatabase(ByVal ConnectionString As String, Optional ConnectionTimeout As Integer = 5)
 			' Reopening always drops the current connection first.
 			If mSqlConnection IsNot Nothing Then
 				mSqlConnection.Close()
 				mSqlConnection = Nothing
 			End If
 
-			ConnectionString = SetSqlConnectTimeout(ConnectionString, ConnnectionTimeout)
+			ConnectionString = SetSqlConnectTimeout(ConnectionString, ConnectionTimeout)
 
 			Try
 				mSqlConnection = New SqlConnection(ConnectionString)
@@ -183,10 +183,10 @@ Namespace Data
 		Public Function ExecuteCountQuery(ByVal CmdText As String) As Integer
 			Dim CmdResult As Integer = 0
 			Try
-				Dim Records As Object = ExecuteSingleItemQuery(CmdText)
-				If Records IsNot Nothing Then
+				Dim Result As Object = ExecuteSingleItemQuery(CmdText)
+				If Result IsNot Nothing Then
 					Try
-						CmdResult = CInt(Records)
+						CmdResult = CInt(Result)
 					Catch Ex As Exception
 						' -4 means the first column could not be converted to Integer. This
 						' includes a NULL, since CInt of DBNull throws.
