@@ -514,11 +514,6 @@ Namespace Communications
 
         End Function
 
-        ''' <summary>
-        ''' DataReceivedHandler handles the asynchronous reading of data from the serial port.
-        ''' </summary>
-        ''' <param name="sender">The serial port raising the event.</param>
-        ''' <param name="e">The event data.</param>
         Private Sub CloseSerialPort(ByVal Port As SerialPort)
             If Port Is Nothing Then Return
             RemoveHandler Port.DataReceived, AddressOf DataReceivedHandler
@@ -530,6 +525,11 @@ Namespace Communications
             Port.DiscardOutBuffer()
         End Sub
 
+        ''' <summary>
+        ''' DataReceivedHandler handles the asynchronous reading of data from the serial port.
+        ''' </summary>
+        ''' <param name="sender">The serial port raising the event.</param>
+        ''' <param name="e">The event data.</param>
         Private Sub DataReceivedHandler(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs)
             Try
                 Dim bytesToRead As Integer = mComPort.BytesToRead

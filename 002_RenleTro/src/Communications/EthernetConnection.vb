@@ -77,9 +77,9 @@ Public Class EthernetConnection
             conn.DontFragment = True
             ' Gives up after one second and returns False instead of throwing.
             If Networker.ConnectWithTimeOut(conn, _ipAddress, _port, ConnectTimeOut_Milliseconds) Then
-                Dim d As New ReceiveState
+                Dim state As New ReceiveState
                 ' Starts the receive loop only once the connection succeeds.
-                conn.BeginReceive(d.Buffer, 0, ReceiveState.MaxBufferSize, SocketFlags.None, AddressOf ConnectCallback, d)
+                conn.BeginReceive(state.Buffer, 0, ReceiveState.MaxBufferSize, SocketFlags.None, AddressOf ReceiveCallback, state)
                 Return True
             Else
                 Return False
@@ -133,23 +133,23 @@ Public Class EthernetConnection
     ''' Runs on a thread-pool thread, so OnDataRx is not raised on the UI thread. Each successful
     ''' read rearms the next receive.
     ''' </summary>
-    Private Sub ConnectCallback(ByVal ar As IAsyncResult)
+    Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
         Try
             If conn.Connected Then
                 Dim state As ReceiveState = TryCast(ar.AsyncState, ReceiveState)
                 If state Is Nothing Then Return 'object disposed, socket transferred, etc.
                 Dim read As Integer = 0
-                Dim e As SocketError
-                ' This overload reports socket errors through e instead of throwing.
-                read = conn.EndReceive(ar, e)
+                Dim receiveError As SocketError
+                ' This overload reports socket errors through receiveError instead of throwing.
+                read = conn.EndReceive(ar, receiveError)
                 ' A read of 0 means the remote side closed the connection; the loop then stops
                 ' without rearming.
-                If read > 0 And e = SocketError.Success Then
+                If read > 0 And receiveError = SocketError.Success Then
                     OnDataRx(state.Buffer, read)
                     ' Allocate a fresh buffer after the handler runs, so data handed to OnDataRx
                     ' is never overwritten by the next receive.
                     state.Buffer = New Byte(ReceiveState.MaxBufferSize - 1) {}
-                    conn.BeginReceive(state.Buffer, 0, ReceiveState.MaxBufferSize, SocketFlags.None, AddressOf ConnectCallback, state)
+                    conn.BeginReceive(state.Buffer, 0, ReceiveState.MaxBufferSize, SocketFlags.None, AddressOf ReceiveCallback, state)
                 End If
             End If
         Catch ex As Exception
