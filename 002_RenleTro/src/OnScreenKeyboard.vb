@@ -10,10 +10,10 @@ Public Class OnScreenKeyboard
   End Property
 
   Private Sub Form_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
-    AddHandler VirtualKeyboard.Pressed, AddressOf VirtualKeyboard_KeyPress
+    AddHandler VirtualKeyboard.Pressed, AddressOf VirtualKeyboard_Pressed
   End Sub
 
-  Private Sub VirtualKeyboard_KeyPress(ByVal sender As System.Object, ByVal e As KeyboardEventArgs)
+  Private Sub VirtualKeyboard_Pressed(ByVal sender As System.Object, ByVal e As KeyboardEventArgs)
     ' SendKeys treats +, ^, %, ~ and braces as codes.
     SendKeys.Send(e.Character)
   End Sub

@@ -66,7 +66,7 @@ Public Class OnScreenKeyboardButton
                 OSK.Show()
                 ' Focus is given back after Show so typing goes to the field. If FocusControl is
                 ' Nothing this throws and is only logged.
-                Dim focus = FocusControl.Focus()
+                FocusControl.Focus()
 
             End If
         Catch ex As Exception

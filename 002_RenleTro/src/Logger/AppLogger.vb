@@ -43,7 +43,7 @@ Public NotInheritable Class AppLogger
     Public Shared Sub Remove(ByVal Logger As Logger)
         SyncLock _Loggers
             If _Loggers.Contains(Logger) Then
-                Dim IsRemoved = _Loggers.Remove(Logger)
+                _Loggers.Remove(Logger)
             End If
         End SyncLock
     End Sub
@@ -57,7 +57,7 @@ Public NotInheritable Class AppLogger
     ''' </summary>
     ''' <param name="Level">Used to turn logging on/off.</param>
     ''' <param name="Fmt">Formatting instructions about how to display Params.</param>
-    ''' <param name="Params">Used as CiscoString.Format(Fmt, Params).</param>
+    ''' <param name="Params">Used as String.Format(Fmt, Params).</param>
     ''' <remarks>
     ''' Call <seealso cref="LogMsgUncond"/> helper function
     ''' to bypass logger threshold level.

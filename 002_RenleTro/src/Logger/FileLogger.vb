@@ -131,7 +131,7 @@ Namespace Logger
                 ' The path is trimmed first so the same trimmed value is both created and stored.
                 Dir = Trim$(Dir)
                 If Not Directory.Exists(Dir) Then
-                    Dim DirInfo As DirectoryInfo = Directory.CreateDirectory(Dir)
+                    Directory.CreateDirectory(Dir)
                 End If
 
                 ' The field is assigned only after the folder exists; if creation throws, the old
@@ -211,7 +211,7 @@ Namespace Logger
                 ' Make sure the log file directory is still there
                 If Not Directory.Exists(mLogFileDir) Then
                     ' Creates the folder again if it was removed after construction.
-                    Dim DirInfo As DirectoryInfo = Directory.CreateDirectory(mLogFileDir)
+                    Directory.CreateDirectory(mLogFileDir)
                 End If
 
                 ' Synchronize access to the log file so only one logger is writing to it at a time

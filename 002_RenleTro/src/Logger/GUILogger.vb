@@ -155,13 +155,12 @@ Namespace Logger
                     ' failing here, we invoke ourselves on the correct 
                     ' thread
 
-                    Dim InvokeTarget As ListView = Me.mLogListview
                     Dim D As New LogMessageDelegate(AddressOf Me.HandleLogMessage)
                     Dim Args() As Object = New Object() {Timestamp, Level, Message}
 
                     ' BeginInvoke does not wait for the item to be added. The queued call runs
                     ' HandleLogMessage again on the UI thread, where InvokeRequired is False.
-                    InvokeTarget.BeginInvoke(D, Args)
+                    Me.mLogListview.BeginInvoke(D, Args)
 
                 Else
 

@@ -11,7 +11,7 @@ Namespace Logger
         ''' </summary>
         Protected mTimestampFormat As String = "yyyy-MM-dd HH:mm:ss.fffffff"
 
-        'Basic Constructor: Starting LogLevel set == InfoMsg
+        'Basic Constructor: Starting LogLevel set == Information
         Public Sub New()
             mCurrentLogLevel = LogLevel.Information
             mAltLogger = Nothing
@@ -24,7 +24,7 @@ Namespace Logger
             mAltLogger = AltLogger
         End Sub
 
-        'This allows starting a logger above or below an InfoMsg level
+        'This allows starting a logger above or below an Information level
         Public Sub New(ByVal LogLevel As LogLevel)
             ' Goes through the property so a subclass sees the same path as a later change of
             ' level.
@@ -103,7 +103,7 @@ Namespace Logger
             If (Not LogSucceeded) AndAlso (Not mAltLogger Is Nothing) Then
                 ' Calls LogMessage directly, so the alternate logger's own level filter and its
                 ' own alternate logger are not used.
-                Dim AltLogSucceeded As Boolean = mAltLogger.LogMessage(Timestamp, Level, Fmt, Params)
+                mAltLogger.LogMessage(Timestamp, Level, Fmt, Params)
             End If
 
         End Sub
