@@ -82,7 +82,7 @@ Public Class MainWindowTests
                 Assert.Equal("<unknown>", Idle.SubItems(Form.LicenseColumn.Index).Text)
 
                 Dim Tip As New ToolTipShowingEventArgs With {.Model = CType(Field(Form, "mDisplayedReaders"), SortedList(Of String, frmMain.ReaderDisplay))(Serial), .ColumnIndex = Form.Hub3Column.Index}
-                Raise(Form, "ObjectListView1_ToolTipShowing", Tip)
+                Raise(Form, "ReaderListView_ToolTipShowing", Tip)
                 Assert.Equal("Connected RF_Power_On_Hub_2", Tip.Text)
             Finally
                 Form.Close()
@@ -207,7 +207,7 @@ Public Class MainWindowTests
                                                        End Sub
                                Row(Form).Selected = True
                                Driver.Start()
-                               GetType(frmMain).GetMethod("ObjectListView1_DoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form, {Form.ReaderListView, EventArgs.Empty})
+                               GetType(frmMain).GetMethod("ReaderListView_DoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form, {Form.ReaderListView, EventArgs.Empty})
                            End Sub
                 Edit("Dock door 1 (closed)", False)
                 Assert.Equal("Dock door 1 (closed)", Cell(Form, Form.NameColumn))
@@ -227,7 +227,7 @@ Public Class MainWindowTests
         Dim Form As New frmMain()
         Dim Enabled = Function(MaxAnt As Integer) As Boolean()
                           Dim Click As New CellRightClickEventArgs With {.Model = New frmMain.ReaderDisplay With {.MaxAnt = MaxAnt}, .Column = Form.Hub1Column}
-                          Raise(Form, "ObjectListView1_CellRightClick", Click)
+                          Raise(Form, "ReaderListView_CellRightClick", Click)
                           Assert.Same(Form.ReaderContextMenu, Click.MenuStrip)
                           Return {Form.EnableHubMenuItem.Enabled, Form.DisableHubMenuItem.Enabled}
                       End Function
@@ -235,7 +235,7 @@ Public Class MainWindowTests
         Assert.Equal({False, True}, Enabled(32))
         Assert.Equal({False, False}, Enabled(0))
         Dim OffRow As New CellRightClickEventArgs With {.Column = Form.Hub1Column}
-        Raise(Form, "ObjectListView1_CellRightClick", OffRow)
+        Raise(Form, "ReaderListView_CellRightClick", OffRow)
         Assert.Null(OffRow.MenuStrip)
         Form.Dispose()
     End Sub

@@ -94,9 +94,7 @@ Partial Public Class frmMain
         mDB.LoadOptions = LocLoadOptions
 
         'Get all the current readers from the database
-        Dim query = From Readers In mDB.Readers
-
-        For Each LocReaderInfo As ReaderInfo In query
+        For Each LocReaderInfo As ReaderInfo In mDB.Readers
             'Add the reader to the list of database readers
             mDatabaseReaders.Add(LocReaderInfo.SerialNumber, LocReaderInfo)
 
@@ -207,32 +205,32 @@ Partial Public Class frmMain
 
 #End Region
 
-    Private Shared Sub SafelyFormat(ByVal e As OLVListSubItem, ByVal text As String, ByVal cellBorderColor As Color, ByVal cellFillColor As Color)
+    Private Shared Sub SafelyFormat(ByVal subItem As OLVListSubItem, ByVal text As String, ByVal cellTextColor As Color, ByVal cellFillColor As Color)
 
         'Set the parameters for each cell
-        e.Text = text
-        e.ForeColor = cellBorderColor
-        e.BackColor = cellFillColor
+        subItem.Text = text
+        subItem.ForeColor = cellTextColor
+        subItem.BackColor = cellFillColor
 
     End Sub
 
-    Private Sub ObjectListView1_FormatCell(ByVal sender As Object, ByVal e As BrightIdeasSoftware.FormatCellEventArgs) Handles ReaderListView.FormatCell
-        Dim olvi As ReaderDisplay
+    Private Sub ReaderListView_FormatCell(ByVal sender As Object, ByVal e As BrightIdeasSoftware.FormatCellEventArgs) Handles ReaderListView.FormatCell
+        Dim display As ReaderDisplay
 
         'Get the readerdisplay class
-        olvi = CType(e.Model, ReaderDisplay)
+        display = CType(e.Model, ReaderDisplay)
 
         'Declare and assign the fill color
         Select Case e.ColumnIndex
             Case EnabledColumn.Index
-                If olvi.Enabled Then
+                If display.Enabled Then
                     SafelyFormat(e.SubItem, "Enabled", Color.Black, Color.LightGreen)
                 Else
                     SafelyFormat(e.SubItem, "Disabled", Color.White, Color.Red)
                 End If
 
             Case LicenseColumn.Index
-                Select Case olvi.License
+                Select Case display.License
                     Case -1
                         SafelyFormat(e.SubItem, "<licensed>", Color.Black, Color.LightGreen)
                     Case 0
@@ -242,27 +240,27 @@ Partial Public Class frmMain
                 End Select
 
             Case StateColumn.Index
-                If olvi.State Then
+                If display.State Then
                     SafelyFormat(e.SubItem, "Connected", Color.Black, Color.LightGreen)
                 Else
                     SafelyFormat(e.SubItem, "Not Connected", Color.White, Color.Red)
                 End If
 
             Case MaxAntennasColumn.Index
-                If olvi.MaxAnt = 0 Then
+                If display.MaxAnt = 0 Then
                     SafelyFormat(e.SubItem, "-", Color.Black, Color.White)
                 Else
-                    SafelyFormat(e.SubItem, olvi.MaxAnt.ToString(), Color.Black, Color.White)
+                    SafelyFormat(e.SubItem, display.MaxAnt.ToString(), Color.Black, Color.White)
                 End If
 
             Case Hub1Column.Index
-                If olvi.Hub1 Is Nothing Then
+                If display.Hub1 Is Nothing Then
                     SafelyFormat(e.SubItem, "", Color.Black, Color.White)
                 Else
-                    Select Case olvi.Hub1.Connected
+                    Select Case display.Hub1.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If CInt(olvi.Hub1.Fault) <> 0 Then
-                                SafelyFormat(e.SubItem, olvi.Hub1.Fault.ToString(), Color.Black, Color.Yellow)
+                            If display.Hub1.Fault <> ImpinjHubFaultType.No_Fault Then
+                                SafelyFormat(e.SubItem, display.Hub1.Fault.ToString(), Color.Black, Color.Yellow)
                             Else
                                 SafelyFormat(e.SubItem, "Connected", Color.Black, Color.LightGreen)
                             End If
@@ -274,13 +272,13 @@ Partial Public Class frmMain
                 End If
 
             Case Hub2Column.Index
-                If olvi.Hub2 Is Nothing Then
+                If display.Hub2 Is Nothing Then
                     SafelyFormat(e.SubItem, "", Color.Black, Color.White)
                 Else
-                    Select Case olvi.Hub2.Connected
+                    Select Case display.Hub2.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If CInt(olvi.Hub2.Fault) <> 0 Then
-                                SafelyFormat(e.SubItem, olvi.Hub2.Fault.ToString(), Color.Black, Color.Yellow)
+                            If display.Hub2.Fault <> ImpinjHubFaultType.No_Fault Then
+                                SafelyFormat(e.SubItem, display.Hub2.Fault.ToString(), Color.Black, Color.Yellow)
                             Else
                                 SafelyFormat(e.SubItem, "Connected", Color.Black, Color.LightGreen)
                             End If
@@ -292,13 +290,13 @@ Partial Public Class frmMain
                 End If
 
             Case Hub3Column.Index
-                If olvi.Hub3 Is Nothing Then
+                If display.Hub3 Is Nothing Then
                     SafelyFormat(e.SubItem, "", Color.Black, Color.White)
                 Else
-                    Select Case olvi.Hub3.Connected
+                    Select Case display.Hub3.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If CInt(olvi.Hub3.Fault) <> 0 Then
-                                SafelyFormat(e.SubItem, olvi.Hub3.Fault.ToString(), Color.Black, Color.Yellow)
+                            If display.Hub3.Fault <> ImpinjHubFaultType.No_Fault Then
+                                SafelyFormat(e.SubItem, display.Hub3.Fault.ToString(), Color.Black, Color.Yellow)
                             Else
                                 SafelyFormat(e.SubItem, "Connected", Color.Black, Color.LightGreen)
                             End If
@@ -310,13 +308,13 @@ Partial Public Class frmMain
                 End If
 
             Case Hub4Column.Index
-                If olvi.Hub4 Is Nothing Then
+                If display.Hub4 Is Nothing Then
                     SafelyFormat(e.SubItem, "", Color.Black, Color.White)
                 Else
-                    Select Case olvi.Hub4.Connected
+                    Select Case display.Hub4.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If CInt(olvi.Hub4.Fault) <> 0 Then
-                                SafelyFormat(e.SubItem, olvi.Hub4.Fault.ToString(), Color.Black, Color.Yellow)
+                            If display.Hub4.Fault <> ImpinjHubFaultType.No_Fault Then
+                                SafelyFormat(e.SubItem, display.Hub4.Fault.ToString(), Color.Black, Color.Yellow)
                             Else
                                 SafelyFormat(e.SubItem, "Connected", Color.Black, Color.LightGreen)
                             End If
@@ -329,7 +327,7 @@ Partial Public Class frmMain
         End Select
     End Sub
 
-    Private Sub ObjectListView1_ToolTipShowing(ByVal sender As Object, ByVal e As BrightIdeasSoftware.ToolTipShowingEventArgs) Handles ReaderListView.ToolTipShowing
+    Private Sub ReaderListView_ToolTipShowing(ByVal sender As Object, ByVal e As BrightIdeasSoftware.ToolTipShowingEventArgs) Handles ReaderListView.ToolTipShowing
         Dim rdr As ReaderDisplay
 
         rdr = CType(e.Model, ReaderDisplay)
@@ -353,7 +351,7 @@ Partial Public Class frmMain
         End Select
     End Sub
 
-    Private Sub ObjectListView1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ReaderListView.SelectedIndexChanged
+    Private Sub ReaderListView_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ReaderListView.SelectedIndexChanged
         Dim rdrc As ReaderDisplay
 
         'Show the antennas of the selected reader
@@ -365,7 +363,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub ObjectListView1_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ReaderListView.DoubleClick
+    Private Sub ReaderListView_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ReaderListView.DoubleClick
         'Use the object listview and find the current reader
         If ReaderListView.SelectedObject Is Nothing Then
             Exit Sub
@@ -385,8 +383,7 @@ Partial Public Class frmMain
         Using dlg As New frmEditReader(SerialNumber)
             If dlg.ShowDialog() = DialogResult.OK Then
                 mDB.Refresh(RefreshMode.OverwriteCurrentValues, mDB.Readers)
-                Dim query = From Reader In mDB.Readers Where Reader.SerialNumber = dlg.RdrInfo.SerialNumber Select Reader
-                mDatabaseReaders(SerialNumber) = query.First()
+                mDatabaseReaders(SerialNumber) = (From Reader In mDB.Readers Where Reader.SerialNumber = dlg.RdrInfo.SerialNumber Select Reader).First()
                 rdr = mDatabaseReaders(SerialNumber)
 
                 'Update the display
@@ -493,7 +490,7 @@ Partial Public Class frmMain
 
 #Region "Right Click Menu"
 
-    Private Sub ObjectListView1_CellRightClick(ByVal sender As Object, ByVal e As BrightIdeasSoftware.CellRightClickEventArgs) Handles ReaderListView.CellRightClick
+    Private Sub ReaderListView_CellRightClick(ByVal sender As Object, ByVal e As BrightIdeasSoftware.CellRightClickEventArgs) Handles ReaderListView.CellRightClick
 
         If e.Model IsNot Nothing Then
             e.MenuStrip = GetContextMenuForRow(e.Model, e.Column)
@@ -519,7 +516,7 @@ Partial Public Class frmMain
         Return Me.ReaderContextMenu
     End Function
 
-    Private Sub EnableDisableToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EnableHubMenuItem.Click
+    Private Sub EnableHubMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EnableHubMenuItem.Click
         Dim rdrc As ReaderDisplay
 
         'Get the readerdisplay
@@ -541,7 +538,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub DisableDisableToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DisableHubMenuItem.Click
+    Private Sub DisableHubMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DisableHubMenuItem.Click
         Dim rdrc As ReaderDisplay
 
         'Get the readerdisplay
