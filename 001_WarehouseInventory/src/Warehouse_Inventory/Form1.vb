@@ -133,8 +133,7 @@ Public Class Form1
             Dim loadOpt As New DataLoadOptions
             loadOpt.LoadWith(Of ReaderInfo)(Function(p) p.AntennaConfigs)
             db.LoadOptions = loadOpt
-            Dim readers = From r As ReaderInfo In db.Readers Select r
-            For Each Rdr As ReaderInfo In readers
+            For Each Rdr As ReaderInfo In db.Readers
                 ReadersList.Add(Rdr.SerialNumber, Rdr)
                 Dim dispReader As New ReaderDisplay(Rdr.ReaderName, Rdr.IPAddress, Rdr.SerialNumber, Rdr.Enabled)
                 For Each antenna As AntennaConfig In Rdr.AntennaConfigs
@@ -248,8 +247,7 @@ Public Class Form1
                 If rdr.MaxAnt = 0 Then
                     SetColors(e.SubItem, "N/A", Color.White, Color.Black)
                 Else
-                    Dim valu As Integer = rdr.MaxAnt
-                    SetColors(e.SubItem, valu.ToString, Color.White, Color.Black)
+                    SetColors(e.SubItem, rdr.MaxAnt.ToString, Color.White, Color.Black)
                 End If
             Case olvColHub1.Index
                 If rdr.Hub1 Is Nothing Then
@@ -257,7 +255,7 @@ Public Class Form1
                 Else
                     Select Case rdr.Hub1.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If rdr.Hub1.Fault <> 0 Then
+                            If rdr.Hub1.Fault <> ImpinjHubFaultType.No_Fault Then
                                 SetColors(e.SubItem, rdr.Hub1.Fault.ToString, Color.White, Color.DarkOrange)
                             Else
                                 SetColors(e.SubItem, "Connected", Color.White, Color.DarkGreen)
@@ -274,7 +272,7 @@ Public Class Form1
                 Else
                     Select Case rdr.Hub2.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If rdr.Hub2.Fault <> 0 Then
+                            If rdr.Hub2.Fault <> ImpinjHubFaultType.No_Fault Then
                                 SetColors(e.SubItem, rdr.Hub2.Fault.ToString, Color.White, Color.DarkOrange)
                             Else
                                 SetColors(e.SubItem, "Connected", Color.White, Color.DarkGreen)
@@ -291,7 +289,7 @@ Public Class Form1
                 Else
                     Select Case rdr.Hub3.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If rdr.Hub3.Fault <> 0 Then
+                            If rdr.Hub3.Fault <> ImpinjHubFaultType.No_Fault Then
                                 SetColors(e.SubItem, rdr.Hub3.Fault.ToString, Color.White, Color.DarkOrange)
                             Else
                                 SetColors(e.SubItem, "Connected", Color.White, Color.DarkGreen)
@@ -308,7 +306,7 @@ Public Class Form1
                 Else
                     Select Case rdr.Hub4.Connected
                         Case ImpinjHubConnectedType.Connected
-                            If rdr.Hub4.Fault <> 0 Then
+                            If rdr.Hub4.Fault <> ImpinjHubFaultType.No_Fault Then
                                 SetColors(e.SubItem, rdr.Hub4.Fault.ToString, Color.White, Color.DarkOrange)
                             Else
                                 SetColors(e.SubItem, "Connected", Color.White, Color.DarkGreen)
@@ -377,9 +375,7 @@ Public Class Form1
                 Select Case editReaderDlg.ShowDialog()
                     Case Windows.Forms.DialogResult.OK
                         db.Refresh(RefreshMode.KeepChanges, db.Readers)
-                        Dim rdrQuery As IQueryable(Of ReaderInfo)
-                        rdrQuery = From r As ReaderInfo In db.Readers Where r.SerialNumber = editReaderDlg.RdrInfo.SerialNumber Select r
-                        ReadersList.Item(sn) = rdrQuery.First
+                        ReadersList.Item(sn) = (From r As ReaderInfo In db.Readers Where r.SerialNumber = editReaderDlg.RdrInfo.SerialNumber Select r).First
                         ReadersInfo = ReadersList.Item(sn)
                         ReaderOnList.ReaderName = ReadersInfo.ReaderName
                         ReaderOnList.SerialNumber = ReadersInfo.SerialNumber
@@ -414,8 +410,8 @@ Public Class Form1
     End Sub
 
 
-    Private Function Create_Custom_Context_Menu(ByVal sender As Object, ByVal menu As BrightIdeasSoftware.OLVColumn) As ContextMenuStrip
-        Dim rdr = CType(sender, ReaderDisplay)
+    Private Function Create_Custom_Context_Menu(ByVal model As Object, ByVal column As BrightIdeasSoftware.OLVColumn) As ContextMenuStrip
+        Dim rdr = CType(model, ReaderDisplay)
         If rdr.MaxAnt = 32 Then
             ContextMenuStrip1.Items.Item(0).Visible = True
             ContextMenuStrip1.Items.Item(1).Visible = True
