@@ -288,7 +288,7 @@ Partial Public Class LLRPControl
     Protected Const DEFAULT_WAKEUP_INTERVAL_MS As Integer = 60000
     Private mLicenseCode As String
     Private mLicenseInfo As ReaderCryptoLicense
-    Protected mWakeupInterval As Integer = 60000
+    Protected mWakeupInterval As Integer = DEFAULT_WAKEUP_INTERVAL_MS
     Protected mWasConnected As Boolean = False
     Protected Const MAX_ANTENNAS As Integer = 32
 
@@ -381,7 +381,7 @@ Partial Public Class LLRPControl
             End Select
         End Get
     End Property
-    Public ReadOnly Property ModeName As String
+    Public ReadOnly Property ModelName As String
         Get
             Select Case mRdrCap.ModelName
                 Case 0
@@ -524,8 +524,7 @@ Partial Public Class LLRPControl
     ''' 30000.
     ''' </summary>
     Public Sub ReadTag(ByVal Timeout_ms As UInt16)
-        Dim ReadTagReq As ReadTagRequest = New ReadTagRequest(Timeout_ms)
-        mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.ReadTag, ReadTagReq))
+        mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.ReadTag, New ReadTagRequest(Timeout_ms)))
     End Sub
     Public Function StopReadTagWithWait(Optional ByVal Timeout_ms As Integer = 1500) As Boolean
         Dim Status As Boolean = FAILED
@@ -911,14 +910,14 @@ Partial Public Class LLRPControl
         SetRdrCfg.SubParameters.Add(AntParm)
 
         'send message
-        Dim Request As Message = Nothing
+        Dim Response As Message = Nothing
         Dim ErrResponse As ERROR_MESSAGE = Nothing
-        Me.mLLRPComm.SendMessage(SetRdrCfg, Request, ErrResponse)
+        Me.mLLRPComm.SendMessage(SetRdrCfg, Response, ErrResponse)
 
         Dim Success As Boolean = FAILED
         ' Same three outcomes as in EnableImpinjExtensions.
-        If (Request IsNot Nothing) Then
-            Dim SetRdrCfgRes As SET_READER_CONFIG_RESPONSE = TryCast(Request, SET_READER_CONFIG_RESPONSE)
+        If (Response IsNot Nothing) Then
+            Dim SetRdrCfgRes As SET_READER_CONFIG_RESPONSE = TryCast(Response, SET_READER_CONFIG_RESPONSE)
             If (SetRdrCfgRes IsNot Nothing) Then
                 If (SetRdrCfgRes.LLRPStatus.StatusCode = StatusCode.M_Success) Then
                     Success = SUCCESS

@@ -79,7 +79,7 @@ Public Class ReaderManager
                 WaitResult = WaitHandle.WaitAny(WaitHandles, mWakeupInterval, False)
                 Select Case WaitResult
                     Case WaitHandle.WaitTimeout
-                    Case 0 'Shutdown
+                    Case WHI_BaseThreadEvent 'Shutdown
                     Case 1
                     Case Else 'Error
                 End Select
@@ -145,7 +145,7 @@ Public Class ReaderManager
 
     Private Sub reader_TagsRead(sender As LLRPControl, TagList As List(Of TagActivity))
         ' The serial number reported is the reader's own, not the key in mReaders.
-        RaiseEvent TagsRead(DirectCast(sender, LLRPControl).SerialNumber, TagList)
+        RaiseEvent TagsRead(sender.SerialNumber, TagList)
     End Sub
 #End Region
 End Class

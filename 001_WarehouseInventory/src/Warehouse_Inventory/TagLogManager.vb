@@ -292,13 +292,10 @@ Public Class TagLogManager
     End Sub
 
     Private Function ReconnectToReaders() As Boolean
-        Dim result = False
-        Return result
+        Return False
     End Function
     Private Function DisconnectFromReaders() As Boolean
-        Dim result As Boolean
-
-        Return result
+        Return False
     End Function
 
     Private Sub WrapUp()

@@ -96,10 +96,8 @@ Namespace Warehouse_Inventory
 
       mWarehouseDB = New RFIDWarehouseDB(My.Settings.LocalDbConnectionString)
 
-      Dim Rc = (From Reader As Warehouse_Inventory.AntennaConfig In mWarehouseDB.ReaderConfiguration)
-
-      For Each Reader As AntennaConfig In Rc
-        mAntennaConfig.Add(Reader.LocationId, Reader)
+      For Each Config As AntennaConfig In mWarehouseDB.ReaderConfiguration
+        mAntennaConfig.Add(Config.LocationId, Config)
       Next
 
       mTagLog.Start()

@@ -140,10 +140,9 @@ Public Class frmEditReader
 	''' </summary>
 	''' <remarks></remarks>
 	Private Sub LoadReaderInfo()
-		Dim _rdrQuery As IQueryable(Of ReaderInfo) = _CodeDB.Readers.Where(Function(rdr) rdr.SerialNumber = _RdrSN).Select(Function(rdr) rdr)
 		' FirstOrDefault returns Nothing when no reader has this serial, and the form then treats
 		' it as a new reader.
-		_RdrInfo = _rdrQuery.FirstOrDefault
+		_RdrInfo = _CodeDB.Readers.Where(Function(rdr) rdr.SerialNumber = _RdrSN).Select(Function(rdr) rdr).FirstOrDefault
 
 		'Initialize the validator for the form
 		vldrReaderInfo = New RenleTro.Windows.Forms.FormValidator
